@@ -50,7 +50,7 @@ Module Export
                     End If
                 Else
                     ' On failure, ExportGridToCSV has already shown a message, so this only logs.
-                    CyveDex.BRATELIODebug.BRATELIODebugPrint(CyveDex.BRATELIODebug.DebType.Terminal, CyveDex.BRATELIOTranslation.SWBLFMT0("ReportEngine_20", "Libs"))
+                    CyveDex.BRATELIODebug.BRATELIODebugPrint(CyveDex.BRATELIODebug.DebType.tToFileOnly, CyveDex.BRATELIOTranslation.SWBLFMT0("ReportEngine_20", "Libs"))
                 End If
             End If
         End If

@@ -139,7 +139,7 @@ Public Module SWBLDB
                         mm += 1
                         dd = 0
                     Else
-                        dd = IIf(Left(v(3).ToString, 1) = "R", Day(d) + CInt(Mid(v(3).ToString, 2)), v(3).ToString)
+                        dd = IIf(Left(v(3).ToString, 1) = "R", DateAndTime.Day(d) + CInt(Mid(v(3).ToString, 2)), v(3).ToString)
                     End If
                     Dim hh As Integer = IIf(Left(v(4).ToString, 1) = "R", Hour(d) + CInt(Mid(v(4).ToString, 2)), v(4).ToString)
                     Dim nn As Integer = IIf(Left(v(5).ToString, 1) = "R", Minute(d) + CInt(Mid(v(5).ToString, 2)), v(5).ToString)
@@ -184,7 +184,7 @@ Public Module SWBLDB
                         mm += 1
                         dd = 0
                     Else
-                        dd = IIf(Left(v(3).ToString, 1) = "R", Day(d) + CInt(Mid(v(3).ToString, 2)), v(3).ToString)
+                        dd = IIf(Left(v(3).ToString, 1) = "R", DateAndTime.Day(d) + CInt(Mid(v(3).ToString, 2)), v(3).ToString)
                     End If
                     Dim outdt As Date = DateSerial(yy, mm, dd)
                     If isSQL Then

@@ -315,7 +315,7 @@ cp:
 
             For Each r As DataRow In dataTable1.Rows
                 G_Von = CDate(IIf(IsNothing(r("importDatumVon")), "1.1.1900", r("importDatumVon")))
-                G_Bis = CDate(IIf(IsNothing(r("importDatumBis")), DateSerial(Year(CDate(r("LetzterWertvonImpDate"))), Month(CDate(r("LetzterWertvonImpDate"))), Day(CDate(r("LetzterWertvonImpDate")))).AddDays(-1), r("importDatumBis")))
+                G_Bis = CDate(IIf(IsNothing(r("importDatumBis")), DateSerial(Year(CDate(r("LetzterWertvonImpDate"))), Month(CDate(r("LetzterWertvonImpDate"))), DateAndTime.Day(CDate(r("LetzterWertvonImpDate")))).AddDays(-1), r("importDatumBis")))
                 LetzterImport = CStr(IIf(IsNothing(r("LetzterWertvonImpDate")), "---", r("LetzterWertvonImpDate")))
                 Exit For
             Next

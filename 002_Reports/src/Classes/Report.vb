@@ -354,7 +354,7 @@ Namespace Classes
 
 
                 sHaving = ""
-                For Each filter In Filters
+                For Each filter As CFilter In Filters
                     ' Only filters that are Off or OnWithSQL add their join. The joins are
                     ' separated by single spaces, e.g. "JOIN a" and "JOIN b" become "JOIN a JOIN
                     ' b".

@@ -493,7 +493,7 @@ Public Class FrmFilter
                 Dim lbl As DevExpress.XtraEditors.LabelControl = Me.Controls(dtp.Name.Replace("dtp", "lbl"))
 
                 Try
-                    Dim fs As New System.IO.StreamReader(SWBLIOFuncs.GetFileNameAndPath(fName) + "." & IIf(Not lokalname = "", lokalname + ".", "") & "selected.txt")
+                    Dim fs As New System.IO.StreamReader(SWBLIOFuncs.GetFileNameAndPath(fName) + "." & If(Not lokalname = "", lokalname + ".", "") & "selected.txt")
                     If Not fs.EndOfStream Then
                         Dim nextLine As String = fs.ReadLine()
                         ' A line that does not parse as a date leaves the picker unchanged.

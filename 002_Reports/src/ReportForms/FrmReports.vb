@@ -376,7 +376,7 @@ Public Class FrmReports
                 ' LoopSaveEmpty set.
                 If (_mReport.SchedulerSaveType = "BOTH" Or _mReport.SchedulerSaveType = "FOLDER") AndAlso (resultcount > 0 Or resultcount = 0 And _mReport.m_ReportParameter.LoopSaveEmpty) Then
                     If G_StartedByScheduler Then
-                        BRATELIODebugPrint(DebType.DebTypeDebug, SWBLFMT1("ReportEngine_64", savefile, "Libs"))
+                        BRATELIODebugPrint(DebType.tDebug, SWBLFMT1("ReportEngine_64", savefile, "Libs"))
                     End If
 
                     Call ExportToExcel(gcReportData, savefile, False, "")
@@ -411,7 +411,7 @@ Public Class FrmReports
                             Call ExportToExcel(gcReportData, savefile, False, "")
 
                             If FileExists(savefile) = False Then
-                                BRATELIODebugPrint(DebType.DebTypeError, SWBLFMT1("ReportEngine_61", savefile, "Libs"))
+                                BRATELIODebugPrint(DebType.tERROR, SWBLFMT1("ReportEngine_61", savefile, "Libs"))
                             Else
                                 ' CSV files are sent zipped. If zipping fails, the plain file is
                                 ' sent instead.
@@ -427,7 +427,7 @@ Public Class FrmReports
                                 End If
 
                                 If G_StartedByScheduler Then
-                                    BRATELIODebugPrint(DebType.DebTypeDebug, SWBLFMT2("ReportEngine_65", GetFileNameAndExtension(savefile), mailTo, "Libs"))
+                                    BRATELIODebugPrint(DebType.tDebug, SWBLFMT2("ReportEngine_65", GetFileNameAndExtension(savefile), mailTo, "Libs"))
                                 End If
                                 Call MyKill(savefile)
                             End If
