@@ -254,7 +254,7 @@ Namespace DevExpress.XtraBars.Ribbon
                 For Each g In p.Groups
                     If Not g.Visible Then Continue For
                     Dim box As New GroupBox With {.Text = g.Text, .Name = g.Name, .AutoSize = True, .AutoSizeMode = AutoSizeMode.GrowAndShrink}
-                    Dim inner As New FlowLayoutPanel With {.Dock = DockStyle.Fill, .AutoSize = True, .WrapContents = False}
+                    Dim inner As New FlowLayoutPanel With {.Location = New Point(3, 16), .AutoSize = True, .AutoSizeMode = AutoSizeMode.GrowAndShrink, .WrapContents = False}
                     For Each it In g.ItemLinks
                         inner.Controls.Add(it.CreateView())
                     Next

@@ -157,8 +157,8 @@ Namespace Global.System.Data.OleDb
                 Dim r = t.Rows(i)
                 r("ProviderType") = m_Types(i)
                 r("DataType") = GetFieldType(i)
-                r("AllowDBNull") = IsDBNull(r("AllowDBNull")) OrElse CBool(r("AllowDBNull"))
-                r("IsKey") = Not IsDBNull(r("IsKey")) AndAlso CBool(r("IsKey"))
+                r("AllowDBNull") = TypeOf r("AllowDBNull") Is DBNull OrElse CBool(r("AllowDBNull"))
+                r("IsKey") = Not TypeOf r("IsKey") Is DBNull AndAlso CBool(r("IsKey"))
             Next
             Return t
         End Function
@@ -182,7 +182,7 @@ Namespace Global.System.Data.OleDb
 
         Public Overrides Function GetValue(ordinal As Integer) As Object
             Dim v = m_Inner.GetValue(ordinal)
-            If IsDBNull(v) Then Return v
+            If TypeOf v Is DBNull Then Return v
             Dim t = GetFieldType(ordinal)
             If t Is GetType(Guid) Then Return If(TypeOf v Is Guid, v, New Guid(v.ToString()))
             If t Is GetType(Byte()) OrElse t Is v.GetType() Then Return v

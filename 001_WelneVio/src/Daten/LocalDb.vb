@@ -598,7 +598,7 @@ Namespace Daten
                 If InStr(UCase(sSelect), "CREATE OR ALTER FUNCTION UGRZOGRZ") = 0 Or UCase(sSelect).Contains("ugrzogrz") Then
 
                     sSelect = Text.RegularExpressions.Regex.Replace(sSelect, Text.RegularExpressions.Regex.Escape("ugrzogrz("), "dbo.ugrzogrz(", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
-                    sSelect = Text.RegularExpressions.Regex.Replace(sSelect, Text.RegularExpressions.Regex.Escape("dbo.dbo.ugrzogrz"), "dbo.ugrzogrz(", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+                    sSelect = Text.RegularExpressions.Regex.Replace(sSelect, Text.RegularExpressions.Regex.Escape("dbo.dbo.ugrzogrz"), "dbo.ugrzogrz", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
                 End If
 
                 sSelect = Text.RegularExpressions.Regex.Replace(sSelect, Text.RegularExpressions.Regex.Escape("chr("), "char(", System.Text.RegularExpressions.RegexOptions.IgnoreCase)

@@ -160,7 +160,7 @@ Public Class SQL
                 ' SQL Server only resolves a scalar function call with a schema-qualified name, so
                 ' every ugrzogrz call is pointed at dbo.
                 sSelect = Regex.Replace(sSelect, Regex.Escape("ugrzogrz("), "dbo.ugrzogrz(", RegexOptions.IgnoreCase)
-                sSelect = Regex.Replace(sSelect, Regex.Escape("dbo.dbo.ugrzogrz"), "dbo.ugrzogrz(", RegexOptions.IgnoreCase)
+                sSelect = Regex.Replace(sSelect, Regex.Escape("dbo.dbo.ugrzogrz"), "dbo.ugrzogrz", RegexOptions.IgnoreCase)
             End If
 
             sSelect = Regex.Replace(sSelect, Regex.Escape("chr("), "char(", RegexOptions.IgnoreCase)
@@ -410,7 +410,7 @@ sCommand.ToLower.Contains($"a_MA_UserOEBase.OE_SCHL, Left([OE_T].[OE_SCHL], 3)".
                 conn.Open()
             End If
             Using dcmd As SqlClient.SqlCommand = conn.CreateCommand
-                G_RE.g_CurrentCommand = dcmd
+                G_RE.m_HelpClass.g_currentCommand = dcmd
                 ' 900 seconds, that is 15 minutes.
                 dcmd.CommandTimeout = 900
                 ' A statement starting with "drop" is split on ";" and run piece by piece. An
@@ -431,8 +431,8 @@ sCommand.ToLower.Contains($"a_MA_UserOEBase.OE_SCHL, Left([OE_T].[OE_SCHL], 3)".
 
                                 dcmd.ExecuteNonQuery()
                             Catch ex As Exception
-                                If ex.Message.Contains("Invalid Object name") _
-Or ex.Message.Contains("Is invalid In the Select list because") Or ex.Message.Contains("Ungültiger Objektname") Then
+                                If ex.Message.Contains("Invalid object name") _
+Or ex.Message.Contains("is invalid in the select list because") Or ex.Message.Contains("Ungültiger Objektname") Then
                                     anzahl = -1
                                 Else
                                     anzahl = 0
@@ -445,12 +445,12 @@ Or ex.Message.Contains("Is invalid In the Select list because") Or ex.Message.Co
                     Try
                         dcmd.ExecuteNonQuery()
                     Catch ex As Exception
-                        If ex.Message.Contains("Invalid Object name") Then
+                        If ex.Message.Contains("Invalid object name") Then
                             anzahl = -1
                         Else
                             ' The statement is retried once without GROUP BY and with HAVING
                             ' turned into WHERE. An error from the retry is not caught here.
-                            If ex.Message.Contains("Each GROUP BY expression must contain at least one column that Is Not an outer reference.") Then
+                            If ex.Message.Contains("Each GROUP BY expression must contain at least one column that is not an outer reference.") Then
                                 sCommand = Regex.Replace(RemoveGroupBy(sCommand), "having", "where", RegexOptions.IgnoreCase)
                                 dcmd.CommandText = sCommand
                                 dcmd.ExecuteNonQuery()
@@ -460,7 +460,7 @@ Or ex.Message.Contains("Is invalid In the Select list because") Or ex.Message.Co
                     End Try
                 End If
 
-                G_RE.g_CurrentCommand = Nothing
+                G_RE.m_HelpClass.g_currentCommand = Nothing
 
             End Using
             If conn.State = ConnectionState.Open Then conn.Close()
@@ -642,11 +642,7 @@ Or ex.Message.Contains("Is invalid In the Select list because") Or ex.Message.Co
                     End If
                     Dim dnowincmd As DateTime = Now
                     If ExecuteCommandNonQuery(statement) = -1 Then
-                        Dim prevCount As Integer = lstNewCommand.Count
-                        lstFails.AddRange((From f As String In lstNewCommand Where ExecuteCommandNonQuery(f) = -1))
-                        If prevCount > lstFails.Count Then
-                            createOneMore = True
-                        End If
+                        lstFails.Add(statement)
                     Else
                         createOneMore = True
                     End If
@@ -660,18 +656,18 @@ Or ex.Message.Contains("Is invalid In the Select list because") Or ex.Message.Co
             Next
 
         Else
+            Dim prevCount As Integer = lstNewCommand.Count
             lstFails.AddRange((From f As String In lstNewCommand Where ExecuteCommandNonQuery(f) = -1))
-
-
+            If prevCount > lstFails.Count Then
+                createOneMore = True
+            End If
         End If
-        ' A call that receives a list never sets createOneMore, so there is at most one retry
-        ' round over the failures.
+        ' Passes repeat while at least one failed view could be built in the pass before.
         If lstFails.Count > 0 And createOneMore Then ExecuteCreateStatements(lstFails, count + 1)
     End Sub
     ''' <summary>
     ''' Double spaces are collapsed in one pass, so four spaces leave two. Each IF EXISTS "name" and
-    ''' CREATE TABLE "name" then becomes [schema].[name], and the character right after the closing
-    ''' quote is replaced by the space written after "]".
+    ''' CREATE TABLE "name" then becomes [schema].[name] followed by a space.
     ''' </summary>
     Public Function ParseCreateStatements(ByVal sselect As String) As String
         sselect = sselect.Replace("  ", " ")
@@ -684,7 +680,7 @@ Or ex.Message.Contains("Is invalid In the Select list because") Or ex.Message.Co
                 If iClosing > 0 Then
                     ' "IF EXISTS " is 10 characters, so the name starts at lng + 11 and Left keeps
                     ' everything up to the space at lng + 9.
-                    sselect = Left(sselect, lng + 9) + $"[{lSchema}].[" + Mid(sselect, lng + 11, iClosing - 1) + "] " + Right(sselect, Len(sselect) - (lng + iClosing + 11))
+                    sselect = Left(sselect, lng + 9) + $"[{lSchema}].[" + Mid(sselect, lng + 11, iClosing - 1) + "] " + Right(sselect, Len(sselect) - (lng + iClosing + 10))
                 End If
             End If
         Loop Until lng = 0
@@ -697,7 +693,7 @@ Or ex.Message.Contains("Is invalid In the Select list because") Or ex.Message.Co
                 If iClosing > 0 Then
                     ' "CREATE TABLE " is 13 characters, so the name starts at lng + 14 and Left
                     ' keeps up to lng + 12.
-                    sselect = Left(sselect, lng + 12) + $"[{lSchema}].[" + Mid(sselect, lng + 14, iClosing - 1) + "] " + Right(sselect, Len(sselect) - (lng + iClosing + 14))
+                    sselect = Left(sselect, lng + 12) + $"[{lSchema}].[" + Mid(sselect, lng + 14, iClosing - 1) + "] " + Right(sselect, Len(sselect) - (lng + iClosing + 13))
                 End If
             End If
         Loop Until lng = 0

@@ -399,13 +399,15 @@ ErrorLabel:
         Dim command As IDbCommand = GBasisData.LConnection.CreateCommand()
         Dim rs As IDataReader
         Dim iCount As Integer = 0
+        ' In SQL mode the table lies in the user's schema, where GetAllConfig reads it.
+        Dim configTable As String = If(TypeOf GBasisData Is Daten.SQL, "[" & CType(GBasisData, Daten.SQL).lSchema & "].CONFIG", "CONFIG")
 
         WriteConfig = False
 
         On Error GoTo ErrorLabel
 
         ''prüfen ob Eintrag existiert
-        command.CommandText = "Select * FROM CONFIG Where [ConfigENtry] = '" & Replace(sConfigEntry, "'", "''") & "'"
+        command.CommandText = "Select * FROM " & configTable & " Where [ConfigENtry] = '" & Replace(sConfigEntry, "'", "''") & "'"
         rs = command.ExecuteReader()
         While rs.Read()
             iCount = iCount + 1
@@ -415,10 +417,10 @@ ErrorLabel:
 
         If iCount = 0 Then
             'Einfügen
-            command.CommandText = "INSERT INTO Config ([ConfigEntry], [value]) values ('" & Replace(sConfigEntry, "'", "''") & "' , '" & Replace(sConfigValue, "'", "''") & "')"
+            command.CommandText = "INSERT INTO " & configTable & " ([ConfigEntry], [value]) values ('" & Replace(sConfigEntry, "'", "''") & "' , '" & Replace(sConfigValue, "'", "''") & "')"
         ElseIf iCount = 1 Then
             'Update
-            command.CommandText = "UPDATE Config Set [value] = '" & Replace(sConfigValue, "'", "''") & "' Where [ConfigENtry] = '" & Replace(sConfigEntry, "'", "''") & "'"
+            command.CommandText = "UPDATE " & configTable & " Set [value] = '" & Replace(sConfigValue, "'", "''") & "' Where [ConfigENtry] = '" & Replace(sConfigEntry, "'", "''") & "'"
         Else
             GoTo ErrorLabel
         End If
