@@ -205,6 +205,7 @@ Friend Class Translator
         Dim first = cur(0)
         Dim prev = cur(cur.Count - 1)
         If first.IsWord("CREATE") AndAlso cur.Any(Function(x) x.IsWord("VIEW", "FUNCTION", "PROCEDURE", "TRIGGER")) Then Return False
+        If t.IsWord("ALTER") AndAlso prev.IsWord("OR") Then Return False
         If first.IsWord("BEGIN") AndAlso t.IsWord("TRAN", "TRANSACTION") Then Return False
         If t.IsWord("SELECT") Then
             If prev.IsWord("UNION", "ALL", "EXCEPT", "INTERSECT", "AS") OrElse prev.IsOp("(") Then Return False

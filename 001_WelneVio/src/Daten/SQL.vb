@@ -625,7 +625,7 @@ Or ex.Message.Contains("is invalid in the select list because") Or ex.Message.Co
                 If Left(statement.ToLower, 6) = "select" Then
                     ' Only files whose text starts with "select" become views, named after the
                     ' file: "...\Query_Abc.txt" becomes "Abc".
-                    Dim viewname As String = Replace(Mid(MyFile, InStrRev(MyFile, "\") + 1), "Query_", "", 1)
+                    Dim viewname As String = Replace(Path.GetFileName(MyFile), "Query_", "", 1)
                     viewname = Replace(viewname, ".txt", "")
                     G_RE.UpdateSplashScreen($"Erstelle view {viewname}", False)
                     ' Prepending the drop sends the text down the drop path, so CREATE VIEW runs
