@@ -15,8 +15,13 @@ Public Class SqlServerFixture
         Port = CType(l.LocalEndpoint, IPEndPoint).Port
         l.Stop()
         Dim exe = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SqlServerStandIn.exe")
-        m_Process = Process.Start(New ProcessStartInfo("mono", """" & exe & """ " & Port & " """ & Folder & """") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        Dim info As New ProcessStartInfo("mono", """" & exe & """ " & Port & " """ & Folder & """") With {.UseShellExecute = False, .RedirectStandardOutput = True}
+        m_Process = Process.Start(info)
         m_Process.StandardOutput.ReadLine()
+        ' what the server writes later is read and dropped, so it never waits on a full pipe
+        AddHandler m_Process.OutputDataReceived, Sub(s, e)
+                                                 End Sub
+        m_Process.BeginOutputReadLine()
     End Sub
 
     Public Function ConnectionString(database As String) As String
