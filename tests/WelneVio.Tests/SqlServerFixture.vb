@@ -19,9 +19,8 @@ Public Class SqlServerFixture
         m_Process = Process.Start(info)
         m_Process.StandardOutput.ReadLine()
         ' what the server writes later is read and dropped, so it never waits on a full pipe
-        AddHandler m_Process.OutputDataReceived, Sub(s, e)
-                                                 End Sub
-        m_Process.BeginOutputReadLine()
+        Dim drain As New Threading.Thread(Sub() m_Process.StandardOutput.ReadToEnd()) With {.IsBackground = True}
+        drain.Start()
     End Sub
 
     Public Function ConnectionString(database As String) As String
