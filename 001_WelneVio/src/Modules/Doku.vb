@@ -27,6 +27,8 @@ Module Doku
         Dim cmd1 As SqlDataReader = GBasisData.ExecuteQueryReader("SELECT * FROM KURS_KRS_OBJ_TEXT_T WHERE KRS_OBJ_ART = 'BREC-INFO   ' OR KRS_OBJ_ART = 'BREC-INFO-RZ' ORDER BY KRS_OBJ_ART, KRS_OBJ_EIGT, KRS_OBJ_KEY, VON, BIS, RANG", "", "", False, True, True)
         dt1.Load(cmd1)
 
+        ' An empty last row differs from every group, so the loop also stores the last group.
+        dt1.Rows.Add()
         tp = 20
         Dim VON As String = ""
         Dim BIS As String = ""
@@ -98,7 +100,6 @@ Module Doku
 
         GBasisData.InsertDataTableToSQlTable(dt2, "KURS_KRS_OBJ_TEXT_KOMP")
         dt2.Clear()
-        GBasisData.InsertDataTableToSQlTable(dt1, "KURS_KRS_OBJ_TEXT_T")
         dt1.Clear()
         dt2 = Nothing
 
