@@ -244,7 +244,17 @@ Friend Class Executor
         Using cmd = Command(sql, params)
             Using rd = cmd.ExecuteReader(If(m_BrowseKeys, CommandBehavior.KeyInfo, CommandBehavior.Default))
                 Dim n = rd.FieldCount
-                Dim schema = rd.GetSchemaTable()
+                Dim schema As DataTable
+                Try
+                    schema = rd.GetSchemaTable()
+                Catch ex As SqliteException
+                    ' columns of table-valued functions have no origin: all are expressions
+                    schema = New DataTable
+                    schema.Columns.Add("DataTypeName")
+                    For i = 0 To n - 1
+                        schema.Rows.Add(DBNull.Value)
+                    Next
+                End Try
                 Dim rows As New List(Of Object())
                 If Not m_FmtOnly Then
                     While rd.Read()
