@@ -15,6 +15,8 @@ Friend Class Executor
     ' pending INSERT BULK: table and columns
     Private m_BulkTable As String
     Private m_BulkColumns As List(Of String)
+    ''' <summary>With SQLSTANDIN_TRACE set, every batch is written to the console.</summary>
+    Private Shared ReadOnly m_Trace As Boolean = Environment.GetEnvironmentVariable("SQLSTANDIN_TRACE") <> ""
 
     Public Sub New(session As TdsSession, db As Database, con As SqliteConnection)
         m_Session = session
@@ -40,6 +42,7 @@ Friend Class Executor
             w.WriteDone(doneToken, DONE_ERROR Or DONE_MORE, 0)
             Return
         End Try
+        If m_Trace Then Console.WriteLine("batch: " & sql)
         For Each stmt In statements
             If m_Session.AttentionPending() Then Exit For
             Try
@@ -47,6 +50,7 @@ Friend Class Executor
                 w.WriteDone(doneToken, DONE_MORE Or If(count >= 0, DONE_COUNT, 0), Math.Max(count, 0))
             Catch ex As Exception
                 Dim e = AsSqlError(ex)
+                If m_Trace Then Console.WriteLine("error: " & e.Message)
                 w.WriteMessage(True, e.Number, e.Severity, e.Message)
                 w.WriteDone(doneToken, DONE_ERROR Or DONE_MORE, 0)
             End Try
