@@ -54,6 +54,12 @@ Namespace DevExpress.XtraEditors
 
     Public Class SimpleButton
         Inherits Button
+        ''' <summary>The caption is drawn on one line, also where the button is too low for the standard padding.</summary>
+        Protected Overrides Sub OnPaint(pevent As PaintEventArgs)
+            MyBase.OnPaint(pevent)
+            TextRenderer.DrawText(pevent.Graphics, Text, Font, ClientRectangle, If(Enabled, ForeColor, SystemColors.GrayText),
+                                  TextFormatFlags.HorizontalCenter Or TextFormatFlags.VerticalCenter Or TextFormatFlags.SingleLine Or TextFormatFlags.NoPadding)
+        End Sub
     End Class
 
     Public Class LabelControl
