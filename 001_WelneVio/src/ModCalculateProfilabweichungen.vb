@@ -38,6 +38,7 @@ Module ModCalculateProfilabweichungen
         Next
 
         qry = Decrypt(New StreamReader(Path.Combine(m_CfgStatementPath, "Query_a_KURS_ProfilvergleichEigenschaften.txt"), System.Text.Encoding.UTF8).ReadToEnd)
+        dt = New DataTable
         dt.Load(GBasisData.ExecuteQueryReader(qry, "", "", False, True, True))
 
         For Each r As DataRow In dt.Rows

@@ -74,26 +74,26 @@ Public Class Privileg
         Dim eins As Integer, addIt As Boolean
 
         If pg Then
-            m_KRS_ZUO_OBJEKT_ID = IIf(rs.Table.Columns.Contains("KRS_ZUO_OBJEKT_ID"), "", rs("KRS_ZUO_OBJEKT_ID"))
-            m_BREC_ZUO_TYP = IIf(rs.Table.Columns.Contains("BREC_ZUO_TYP"), "", rs("BREC_ZUO_TYP"))
-            m_KRS_OBJEKT_TYP = IIf(rs.Table.Columns.Contains("KRS_OBJEKT_TYP"), "", rs("KRS_OBJEKT_TYP"))
+            m_KRS_ZUO_OBJEKT_ID = IIf(IsDBNull(rs("KRS_ZUO_OBJEKT_ID")), "", rs("KRS_ZUO_OBJEKT_ID"))
+            m_BREC_ZUO_TYP = IIf(IsDBNull(rs("BREC_ZUO_TYP")), "", rs("BREC_ZUO_TYP"))
+            m_KRS_OBJEKT_TYP = IIf(IsDBNull(rs("KRS_OBJEKT_TYP")), "", rs("KRS_OBJEKT_TYP"))
             If FieldExists(rs, "UrsprungID") Then
-                m_UrsprungID = IIf(rs.Table.Columns.Contains("UrsprungID"), "", rs("UrsprungID"))
+                m_UrsprungID = IIf(IsDBNull(rs("UrsprungID")), "", rs("UrsprungID"))
             End If
             If FieldExists(rs, "UrsprungID2") Then
-                m_UrsprungID2 = IIf(rs.Table.Columns.Contains("UrsprungID2"), "", rs("UrsprungID2"))
+                m_UrsprungID2 = IIf(IsDBNull(rs("UrsprungID2")), "", rs("UrsprungID2"))
             End If
             If FieldExists(rs, "UrsprungID") And FieldExists(rs, "UrsprungObjektTyp") Then
-                m_UrsprungObjektTyp = IIf(rs.Table.Columns.Contains("UrsprungID"), "", rs("UrsprungObjektTyp"))
+                m_UrsprungObjektTyp = IIf(IsDBNull(rs("UrsprungID")), "", rs("UrsprungObjektTyp"))
             End If
             If FieldExists(rs, "UrsprungObjekttyp2") Then
-                m_UrsprungObjektTyp2 = IIf(rs.Table.Columns.Contains("UrsprungID2"), "", rs("UrsprungObjektTyp2"))
+                m_UrsprungObjektTyp2 = IIf(IsDBNull(rs("UrsprungID2")), "", rs("UrsprungObjektTyp2"))
             End If
-            If Not rs.Table.Columns.Contains("KRS_ZUO_OBJEKT_ID") And Not rs.Table.Columns.Contains("BREC_ZUO_TYP") And Not rs.Table.Columns.Contains("KRS_OBJEKT_TYP") Then
+            If Not IsDBNull(rs("KRS_ZUO_OBJEKT_ID")) And Not IsDBNull(rs("BREC_ZUO_TYP")) And Not IsDBNull(rs("KRS_OBJEKT_TYP")) Then
                 If eigColl.ContainsKey("C" & rs("BREC_ZUO_WERT") & "|" & rs("KRS_ZUO_OBJEKT_ID") & "|" & rs("BREC_ZUO_TYP") & "|" & rs("KRS_OBJEKT_TYP")) Then
                     Dim e As Eigenschaft = eigColl("C" & rs("BREC_ZUO_WERT") & "|" & rs("KRS_ZUO_OBJEKT_ID") & "|" & rs("BREC_ZUO_TYP") & "|" & rs("KRS_OBJEKT_TYP"))
                     If e.AusOE() And FieldExists(rs, "OE_ID") Then
-                        If Not rs.Table.Columns.Contains("OE_ID") Then
+                        If Not IsDBNull(rs("OE_ID")) Then
                             'Wert holen, Eigenschaften der OEs!!
                             Dim s As String = Decrypt(New System.IO.StreamReader(System.IO.Path.Combine(m_CfgStatementPath, "Query_a_OE_Soll_Profil_Kompetenz.txt"), System.Text.Encoding.UTF8).ReadToEnd)
                             ' Single quotes are doubled before the value goes into the statement
@@ -140,7 +140,7 @@ Public Class Privileg
         addIt = True            'Dumm, bei eins = 0 darf aber der Fall nicht verloren gehen, da Profil das prüft
         If eins > 0 Then
             If FieldExists(rs, "OE_ID") Then
-                If Not rs.Table.Columns.Contains("OE_ID") Then
+                If Not IsDBNull(rs("OE_ID")) Then
                     If rs("OE_ID") <> "" Then
                         'Wert holen, Feindefinitionen der OEs!!
                         Dim s As String = Decrypt(New System.IO.StreamReader(System.IO.Path.Combine(m_CfgStatementPath, "Query_a_OE_Soll_Profil_FDEF.txt"), System.Text.Encoding.UTF8).ReadToEnd)
@@ -152,13 +152,13 @@ Public Class Privileg
                         For Each r As DataRow In oeTab.Rows
                             Dim myFDS As New FeindefinitionsSatz
                             myFDS.Copy(fds)
-                            If eins Or Not 0 Then
+                            If eins And 1 Then
                                 AddFDef(r, myFDS.m_FD1, "1")
                             End If
-                            If eins Or Not 0 Then
+                            If eins And 2 Then
                                 AddFDef(r, myFDS.m_FD2, "2")
                             End If
-                            If eins Or Not 0 Then
+                            If eins And 4 Then
                                 AddFDef(r, myFDS.m_FD3, "3")
                             End If
                             myFDS.SetCompStr()
@@ -195,18 +195,18 @@ Public Class Privileg
     Private Function AddFDef(ByVal rs As DataRow, ByRef fdef As Feindefinition, ByVal fdefnr As String) As Integer
         fdef.m_Eigenschaft = Convert.ToString(rs("EIGS_FDEF_" & fdefnr))
         If FieldExists(rs, "BREC_ZUO_PRFG_KZ") Then
-            fdef.m_BREC_ZUO_PRFG_KZ = Convert.ToString(IIf(Not rs.Table.Columns.Contains("BREC_ZUO_PRFG_KZ"), rs("BREC_ZUO_PRFG_KZ"), ""))
+            fdef.m_BREC_ZUO_PRFG_KZ = Convert.ToString(IIf(Not IsDBNull(rs("BREC_ZUO_PRFG_KZ")), rs("BREC_ZUO_PRFG_KZ"), ""))
         Else
-            fdef.m_BREC_ZUO_PRFG_KZ = Convert.ToString(IIf(Not rs.Table.Columns.Contains("BREC_ZUO_PRFG_KZ" & fdefnr), rs("BREC_ZUO_PRFG_KZ" & fdefnr), ""))
+            fdef.m_BREC_ZUO_PRFG_KZ = Convert.ToString(IIf(Not IsDBNull(rs("BREC_ZUO_PRFG_KZ" & fdefnr)), rs("BREC_ZUO_PRFG_KZ" & fdefnr), ""))
         End If
-        If Not rs.Table.Columns.Contains("FD" & fdefnr & "Wert") Then
+        If Not IsDBNull(rs("FD" & fdefnr & "Wert")) Then
             fdef.m_Wert = Convert.ToString(rs("FD" & fdefnr & "Wert"))
             ' "AUS OE" returns before the text and attribute columns are read, so those fields
             ' stay empty for this definition. The caller counts a return of 1 towards eins.
             If fdef.m_Wert = "AUS OE" Then Return 1
         End If
         If FieldExists(rs, "Txt" & fdefnr) Then
-            If Not rs.Table.Columns.Contains("Txt" & fdefnr) Then
+            If Not IsDBNull(rs("Txt" & fdefnr)) Then
                 fdef.m_Txt = Convert.ToString(rs("Txt" & fdefnr))
             End If
         End If
@@ -215,13 +215,13 @@ Public Class Privileg
         fdef.m_Attr = IIf(UCase$(Convert.ToString(rs("EIGS_ATTR_KZ_1"))) = "J", True, False)
         If fdef.m_Attr Then
             ' These attribute values are upper-cased, unlike the privilege flags in Init.
-            fdef.m_AEND = IIf(rs.Table.Columns.Contains("FD" & fdefnr & "AEND"), "", UCase$(Convert.ToString(rs("FD" & fdefnr & "AEND"))))
-            fdef.m_ENFG = IIf(rs.Table.Columns.Contains("FD" & fdefnr & "ENFG"), "", UCase$(Convert.ToString(rs("FD" & fdefnr & "ENFG"))))
-            fdef.m_LOES = IIf(rs.Table.Columns.Contains("FD" & fdefnr & "LOES"), "", UCase$(Convert.ToString(rs("FD" & fdefnr & "LOES"))))
-            fdef.m_DRCK = IIf(rs.Table.Columns.Contains("FD" & fdefnr & "DRCK"), "", UCase$(Convert.ToString(rs("FD" & fdefnr & "DRCK"))))
-            fdef.m_EXPO = IIf(rs.Table.Columns.Contains("FD" & fdefnr & "EXPO"), "", UCase$(Convert.ToString(rs("FD" & fdefnr & "EXPO"))))
-            fdef.m_GRPK = IIf(rs.Table.Columns.Contains("FD" & fdefnr & "GRPK"), "", UCase$(Convert.ToString(rs("FD" & fdefnr & "GRPK"))))
-            fdef.m_AUSF = IIf(rs.Table.Columns.Contains("FD" & fdefnr & "AUSF"), "", UCase$(Convert.ToString(rs("FD" & fdefnr & "AUSF"))))
+            fdef.m_AEND = IIf(IsDBNull(rs("FD" & fdefnr & "AEND")), "", UCase$(Convert.ToString(rs("FD" & fdefnr & "AEND"))))
+            fdef.m_ENFG = IIf(IsDBNull(rs("FD" & fdefnr & "ENFG")), "", UCase$(Convert.ToString(rs("FD" & fdefnr & "ENFG"))))
+            fdef.m_LOES = IIf(IsDBNull(rs("FD" & fdefnr & "LOES")), "", UCase$(Convert.ToString(rs("FD" & fdefnr & "LOES"))))
+            fdef.m_DRCK = IIf(IsDBNull(rs("FD" & fdefnr & "DRCK")), "", UCase$(Convert.ToString(rs("FD" & fdefnr & "DRCK"))))
+            fdef.m_EXPO = IIf(IsDBNull(rs("FD" & fdefnr & "EXPO")), "", UCase$(Convert.ToString(rs("FD" & fdefnr & "EXPO"))))
+            fdef.m_GRPK = IIf(IsDBNull(rs("FD" & fdefnr & "GRPK")), "", UCase$(Convert.ToString(rs("FD" & fdefnr & "GRPK"))))
+            fdef.m_AUSF = IIf(IsDBNull(rs("FD" & fdefnr & "AUSF")), "", UCase$(Convert.ToString(rs("FD" & fdefnr & "AUSF"))))
         End If
         Return 0
     End Function
@@ -649,7 +649,7 @@ Public Class Privileg
         For Each ign As Eigenschaft In Ber.m_Eigenschaften.Values
             Dim myEig As New Eigenschaft
             myEig.Copy(ign)
-            m_Eigenschaften.Add(myEig.m_CompStr, ign)
+            m_Eigenschaften.Add(myEig.m_CompStr, myEig)
             ign = Nothing
         Next
         For Each fs As FeindefinitionsSatz In Ber.m_Feindefintionssatz.Values

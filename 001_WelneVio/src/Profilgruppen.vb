@@ -25,6 +25,7 @@ Module Profilgruppen
                 End If
                 dr("Überschrift") = "Profile/Berechtigungen:"
 
+                dt.Rows.Add(dr)
                 dr = dt.NewRow
 
                 dr("Profil1") = p1.m_Profilnummer
@@ -33,6 +34,7 @@ Module Profilgruppen
                     dr("Profil2") = p2.m_Profilnummer
                     dr("Unterschied2") = p2.GetAufbau
                 End If
+                dt.Rows.Add(dr)
             End If
         End If
 
@@ -45,6 +47,7 @@ Module Profilgruppen
             End If
             dr("Überschrift") = "Mitarbeiter:"
 
+            dt.Rows.Add(dr)
             dr = dt.NewRow
 
             dr("Profil1") = p1.m_Profilnummer
@@ -59,6 +62,7 @@ Module Profilgruppen
                     dr("Unterschied1") = p2.GetUsers
                 End If
             End If
+            dt.Rows.Add(dr)
         End If
 
         If G_StellenReport Then
@@ -69,6 +73,7 @@ Module Profilgruppen
             End If
             dr("Überschrift") = "Stelle:"
 
+            dt.Rows.Add(dr)
             dr = dt.NewRow
 
             dr("Profil1") = p1.m_Profilnummer
@@ -77,6 +82,7 @@ Module Profilgruppen
                 dr("Profil2") = p2.m_Profilnummer
                 dr("Unterschied2") = p2.GetUsers
             End If
+            dt.Rows.Add(dr)
         End If
 
         dr = dt.NewRow
@@ -88,6 +94,7 @@ Module Profilgruppen
         Else
             dr("Überschrift") = "Berechtigungen:"
         End If
+        dt.Rows.Add(dr)
 
     End Sub
 End Module

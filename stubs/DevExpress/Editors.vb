@@ -57,6 +57,7 @@ Namespace DevExpress.XtraEditors
         ''' <summary>The caption is drawn on one line, also where the button is too low for the standard padding.</summary>
         Protected Overrides Sub OnPaint(pevent As PaintEventArgs)
             MyBase.OnPaint(pevent)
+            If ClientSize.Height >= Font.Height + 10 Then Return
             TextRenderer.DrawText(pevent.Graphics, Text, Font, ClientRectangle, If(Enabled, ForeColor, SystemColors.GrayText),
                                   TextFormatFlags.HorizontalCenter Or TextFormatFlags.VerticalCenter Or TextFormatFlags.SingleLine Or TextFormatFlags.NoPadding)
         End Sub
