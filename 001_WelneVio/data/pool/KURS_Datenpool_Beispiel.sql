@@ -62,9 +62,9 @@ INSERT INTO KURS_KRS_BREC_Zuo_T VALUES ('P100', 'PROF', 'FIBU_LESEN', 'B', 'N', 
 INSERT INTO KURS_KRS_BREC_Zuo_T VALUES ('P100', 'PROF', 'FIBU_BUCHEN', 'B', 'N', 'J', 'J', 'J', 'N', 'N', 'N', 'N', 'N', 'N', 'J', 'J', 'BETRAG', '10000', 'N', NULL, NULL, 'N', NULL, NULL, 'N', '2000-01-01 00:00:00', '3000-12-31 00:00:00');
 INSERT INTO KURS_KRS_BREC_Zuo_T VALUES ('P200', 'PROF', 'FIBU_LESEN', 'B', 'N', 'N', 'N', 'J', 'J', 'N', 'N', 'N', 'N', 'N', 'N', 'N', NULL, NULL, 'N', NULL, NULL, 'N', NULL, NULL, 'N', '2000-01-01 00:00:00', '3000-12-31 00:00:00');
 INSERT INTO KURS_KRS_BREC_Zuo_T VALUES ('P200', 'PROF', 'FIBU_BUCHEN', 'B', 'J', 'J', 'J', 'J', 'N', 'N', 'N', 'N', 'N', 'N', 'J', 'J', 'BETRAG', '50000', 'N', NULL, NULL, 'N', NULL, NULL, 'N', '2000-01-01 00:00:00', '3000-12-31 00:00:00');
-INSERT INTO KURS_KRS_BREC_Zuo_T VALUES ('P200', 'PROF', 'FIBU_FREIGABE', 'B', 'N', 'N', 'J', 'N', 'N', 'N', 'J', 'N', 'N', 'N', 'N', 'N', NULL, NULL, 'N', NULL, NULL, 'N', NULL, NULL, 'N', '2000-01-01 00:00:00', '3000-12-31 00:00:00');
+INSERT INTO KURS_KRS_BREC_Zuo_T VALUES ('P200', 'PROF', 'FIBU_FREIGABE', 'B', 'N', 'J', 'J', 'N', 'N', 'N', 'J', 'N', 'N', 'N', 'N', 'N', NULL, NULL, 'N', NULL, NULL, 'N', NULL, NULL, 'N', '2000-01-01 00:00:00', '3000-12-31 00:00:00');
 INSERT INTO KURS_KRS_BREC_Zuo_T VALUES ('P300', 'PROF', 'KRED_ANLEGEN', 'B', 'N', 'J', 'J', 'J', 'N', 'N', 'N', 'N', 'N', 'N', 'N', 'N', NULL, NULL, 'N', NULL, NULL, 'N', NULL, NULL, 'N', '2000-01-01 00:00:00', '3000-12-31 00:00:00');
-INSERT INTO KURS_KRS_BREC_Zuo_T VALUES ('P300', 'PROF', 'KRED_GENEHMIGEN', 'B', 'N', 'N', 'J', 'N', 'N', 'N', 'J', 'N', 'N', 'N', 'N', 'N', NULL, NULL, 'N', NULL, NULL, 'N', NULL, NULL, 'N', '2000-01-01 00:00:00', '3000-12-31 00:00:00');
+INSERT INTO KURS_KRS_BREC_Zuo_T VALUES ('P300', 'PROF', 'KRED_GENEHMIGEN', 'B', 'N', 'J', 'J', 'N', 'N', 'N', 'J', 'N', 'N', 'N', 'N', 'N', NULL, NULL, 'N', NULL, NULL, 'N', NULL, NULL, 'N', '2000-01-01 00:00:00', '3000-12-31 00:00:00');
 INSERT INTO KURS_KRS_BREC_Zuo_T VALUES ('AMUE2', 'USER', 'ZV_AUSFUEHREN', 'B', 'N', 'N', 'J', 'N', 'N', 'N', 'N', 'N', 'N', 'J', 'N', 'N', NULL, NULL, 'N', NULL, NULL, 'N', NULL, NULL, 'N', '2022-01-01 00:00:00', '3000-12-31 00:00:00');
 
 -- Value ranges of privileges in profiles (limits UGRZ/OGRZ)
