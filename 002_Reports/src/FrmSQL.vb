@@ -343,13 +343,13 @@ Public Class FrmSQL
                 Dim xml As String = Me.SqlDataSource1.SaveToXml().ToString()
                 ' The Connection element is cut out, so the saved XML holds only the query. The
                 ' cut depends on SaveToXml writing it with a leading space and a closing tag
-                ' followed by CRLF. If either is not found, the previous XML and SQL stay as they
+                ' followed by a line break. If either is not found, the previous XML and SQL stay as they
                 ' were.
                 Dim p1 = InStr(xml, " <Connection Name=")
                 If p1 > 0 Then
-                    Dim p2 = InStr(p1, xml, "</Connection>" + vbCrLf)
+                    Dim p2 = InStr(p1, xml, "</Connection>" + Environment.NewLine)
                     If p2 > 0 Then
-                        L_VisualQueryXML = Strings.Left(xml, p1 - 1) + Mid(xml, p2 + Len("</Connection>" + vbCrLf))
+                        L_VisualQueryXML = Strings.Left(xml, p1 - 1) + Mid(xml, p2 + Len("</Connection>" + Environment.NewLine))
                         Dim query = TryCast(SqlDataSource1.Queries(0), SelectQuery)
 
                         If Not query Is Nothing Then

@@ -157,16 +157,13 @@ Namespace DevExpress.DataAccess.Sql
             Next
         End Sub
 
-        ''' <summary>The data source as XML: its connection on a line of its own, then the queries.</summary>
+        ''' <summary>The data source as XML: its connection, then the queries.</summary>
         Public Function SaveToXml() As XElement
             Dim root As New XElement("SqlDataSource", New XAttribute("Name", Name))
-            root.Add(New XText(vbCrLf & " "))
             root.Add(New XElement("Connection", New XAttribute("Name", ConnectionName), ""))
             For Each q In Queries
-                root.Add(New XText(vbCrLf & " "))
                 root.Add(q.ToXml())
             Next
-            root.Add(New XText(vbCrLf))
             Return root
         End Function
     End Class

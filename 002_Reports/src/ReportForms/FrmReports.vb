@@ -397,7 +397,7 @@ Public Class FrmReports
                         Err.Raise(513, , SWBLFMT2("ReportEngine_63", _mReport.SchedulerSendToField, _mReport.Name, "Libs"))
                     Else
                         Dim mailSubject As String = SQLTranslateVariables(_mReport.m_ReportParameter.LoopMailHeader, ExtDDTmp, True, False, curNow)
-                        Dim mailBodie As String = SQLTranslateVariables(_mReport.m_ReportParameter.LoopMailHeader, ExtDDTmp, True, False, curNow)
+                        Dim mailBodie As String = SQLTranslateVariables(_mReport.m_ReportParameter.LoopMailBody, ExtDDTmp, True, False, curNow)
                         ' The row's send-to value is used when it is not DBNull and not empty,
                         ' otherwise the fallback address. If both are empty, no mail is sent for
                         ' this row and nothing is reported.
