@@ -1,0 +1,70 @@
+Imports System.IO.Compression
+Imports CyveDex
+
+''' <summary>The utilities of CyveDex that MIDETRA-Miner itself does not call.</summary>
+Public Class UtilityTests
+    Private ReadOnly m_Dir As String = Path.Combine(Path.GetTempPath(), "cdxtests-" & Guid.NewGuid().ToString("N"))
+
+    Public Sub New()
+        Directory.CreateDirectory(m_Dir)
+        BRATELIOGlobals.BRATELIOInit("CyveDexTests", "CDT", "1.0", 1)
+    End Sub
+
+    <Fact>
+    Public Sub LzwRoundTrip()
+        Dim text = "Berechtigung Berechtigung Berechtigungsübersicht ABABABAB"
+        Dim count As Integer
+        Dim codes() As Integer = Nothing
+        Dim packer As New SWBLCLZW
+        packer.CharacterBytesCount(1)
+        Dim packed = packer.Compress(text, count, codes)
+        Assert.True(count < text.Length)
+        Assert.Equal(packed, String.Join(",", codes.Take(count)))
+        Dim unpacker As New SWBLCLZW
+        unpacker.CharacterBytesCount(1)
+        Assert.Equal(text, unpacker.Decompress(packed))
+    End Sub
+
+    <Fact>
+    Public Sub ZipsFolderAndFile()
+        Dim src = Path.Combine(m_Dir, "daten")
+        Directory.CreateDirectory(Path.Combine(src, "unter"))
+        File.WriteAllText(Path.Combine(src, "a.txt"), "eins")
+        File.WriteAllText(Path.Combine(src, "unter", "b.txt"), "zwei")
+        Assert.True(BRATELIOPacker.BRATELIOZipFolder(src, Path.Combine(m_Dir, "ordner.zip")))
+        Assert.True(BRATELIOPacker.BRATELIOZipFile(Path.Combine(src, "a.txt"), Path.Combine(m_Dir, "datei.zip")))
+        Using z = ZipFile.OpenRead(Path.Combine(m_Dir, "ordner.zip"))
+            Assert.Equal({"a.txt", "unter/b.txt"}, z.Entries.Select(Function(e) e.FullName.Replace("\", "/")).OrderBy(Function(x) x).ToArray())
+        End Using
+        Using z = ZipFile.OpenRead(Path.Combine(m_Dir, "datei.zip"))
+            Using r As New StreamReader(z.Entries.Single().Open())
+                Assert.Equal("eins", r.ReadToEnd())
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub WindowPositionComesBack()
+        Using f As New Form With {.Name = "PosTest" & Guid.NewGuid().ToString("N"), .StartPosition = FormStartPosition.Manual, .Left = 33, .Top = 44, .Width = 321, .Height = 234}
+            BRATELIOWindows.SaveWindowPositionAndSize(f)
+            f.SetBounds(0, 0, 150, 120)
+            BRATELIOWindows.LoadWindowPositionAndSize(f)
+            Assert.Equal(New Drawing.Rectangle(33, 44, 321, 234), f.Bounds)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DebugLogGoesToItsFileOnlyWhenEnabled()
+        BRATELIOGlobals.G_LogPfad = m_Dir
+        BRATELIOGlobals.G_LogEnabled = False
+        BRATELIODebug.BRATELIODebugPrint(BRATELIODebug.DebType.tINFO, "still")
+        Assert.Empty(Directory.GetFiles(m_Dir, "CDT-Log-*.txt"))
+        BRATELIOGlobals.G_LogEnabled = True
+        BRATELIODebug.BRATELIODebugPrint(BRATELIODebug.DebType.tERROR, "Fehler im Test")
+        Dim log = File.ReadAllText(Directory.GetFiles(m_Dir, "CDT-Log-*.txt").Single())
+        Assert.Contains(";1;""Fehler im Test""", log)
+        BRATELIODebug.BRATELIODeleteFileLog()
+        Assert.Empty(Directory.GetFiles(m_Dir, "CDT-Log-*.txt"))
+        BRATELIOGlobals.G_LogEnabled = False
+    End Sub
+End Class
