@@ -126,7 +126,11 @@ Public Class ReportTests
 
     <Fact>
     Public Sub EqualPrivilegeProfilesOfUsersAreGrouped()
-        G_RE.ExecutePreFunctions(New List(Of String) From {"KursPrivilegienErzeugen"})
+        Dim report As New Report("Berechtigungsübersicht", 12, Path.Combine(G_RE.m_CfgReportPath, "Report12.cfg"), G_RE, False)
+        G_RE.ExecutePreFunctions(report.PreFunctions)
+
+        ' the explanations of privileges, one per privilege of the pool
+        Assert.Equal(6, G_Berechtigungserläuterung.Count)
 
         Dim groups = Table("SELECT Profil1, OE_SCHL1, Useranzahl1 FROM [IKSM-rep].T_KURS_Profilabweichungen ORDER BY OE_SCHL1, Useranzahl1")
         Assert.True(groups.Rows.Count >= 3)
