@@ -35,12 +35,7 @@ Public Class ReportTests
     End Sub
 
     Private Function Table(sql As String) As DataTable
-        Using c As New SqlConnection(m_Cs)
-            c.Open()
-            Dim t As New DataTable
-            t.Load(New SqlCommand(sql, c).ExecuteReader())
-            Return t
-        End Using
+        Return AccessImportTests.Table(m_Cs, sql)
     End Function
 
     Private Function Load(reader As Common.DbDataReader) As DataTable
