@@ -70,23 +70,13 @@ Namespace DevExpress.XtraEditors
         End Sub
     End Class
 
-    ''' <summary>File dialog component; shows a standard open-file dialog.</summary>
+    ''' <summary>File dialog component; the program sets its file name and shows the plain OpenFileDialog instead.</summary>
     Public Class XtraOpenFileDialog
         Inherits Component
         Public Property FileName As String = ""
-        Public Property Filter As String = ""
-        Public Sub New()
-        End Sub
         Public Sub New(container As IContainer)
             If container IsNot Nothing Then container.Add(Me)
         End Sub
-        Public Function ShowDialog() As DialogResult
-            Using d As New OpenFileDialog With {.FileName = FileName, .Filter = Filter}
-                Dim r = d.ShowDialog()
-                If r = DialogResult.OK Then FileName = d.FileName
-                Return r
-            End Using
-        End Function
     End Class
 End Namespace
 

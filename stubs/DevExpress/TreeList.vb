@@ -71,11 +71,6 @@ Namespace DevExpress.XtraTreeList
                 Return m_Owner.FocusedNode
             End Get
         End Property
-        Public ReadOnly Property Count As Integer
-            Get
-                Return If(m_Owner.FocusedNode Is Nothing, 0, 1)
-            End Get
-        End Property
     End Class
 
     ''' <summary>Tree of unbound nodes with a value per column; the focused node is the selection.</summary>
