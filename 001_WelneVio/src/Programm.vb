@@ -59,6 +59,8 @@ Module Programm
             ' path, so Args(1) and Args(2) are handed to ImportDatenAccesToDb.
             If Args.Count > 1 Then
                 Dim db As Daten.LocalDb
+                ' The tables of a new database are created from the statement files, as at the start.
+                m_CfgStatementPath = G_RootPath & "\SQL_Statements"
                 If GUseSql = True Then
                     If GConnString = "" Then
                         BRATELIODialogs.ErrMsgBox("Bitte erfassen Sie in der Konfigurationsdatei einen Connectionstring", Nothing, True)
@@ -68,7 +70,7 @@ Module Programm
                     ' apart per user.
                     db = New Daten.SQL("IKSM-" & Environment.UserName, GConnString, False)
                 Else
-                    If GConnString = "" Then
+                    If GuserLocalDb = "" Then
                         BRATELIODialogs.ErrMsgBox("Bitte erfassen Sie in der Konfigurationsdatei einen Pfad für LocalDB", Nothing, True)
                         Return
                     End If
@@ -93,7 +95,7 @@ Module Programm
                         Return
                     End If
                 Else
-                    If GConnString = "" Then
+                    If GuserLocalDb = "" Then
                         BRATELIODialogs.ErrMsgBox("Bitte erfassen Sie in der Konfigurationsdatei einen Pfad für LocalDB", Nothing, True)
                         Return
                     End If

@@ -244,13 +244,13 @@ cp:
 
     Public Function HTMLToText(ByVal HTMLCode As String) As String
         ' Remove new lines since they are not visible in HTML
-        HTMLCode = HTMLCode.Replace("\n", " ")
+        HTMLCode = HTMLCode.Replace(vbLf, " ")
 
         ' Remove tab spaces
-        HTMLCode = HTMLCode.Replace("\t", " ")
+        HTMLCode = HTMLCode.Replace(vbTab, " ")
 
         ' Remove multiple white spaces from HTML
-        HTMLCode = System.Text.RegularExpressions.Regex.Replace(HTMLCode, "\\s+", "  ")
+        HTMLCode = System.Text.RegularExpressions.Regex.Replace(HTMLCode, "\s+", " ")
 
         ' Remove HEAD tag
         HTMLCode = System.Text.RegularExpressions.Regex.Replace(HTMLCode, "<head.*?</head>", "", System.Text.RegularExpressions.RegexOptions.IgnoreCase Or System.Text.RegularExpressions.RegexOptions.Singleline)
@@ -271,9 +271,9 @@ cp:
         ' Check if there are line breakers (<p>, <br>)
         ' and replace the HTML tag with new line character
         ' that helps to eaisly distinguish between two lines.
-        sbHTML.Replace("<br>", "\n<br>")
-        sbHTML.Replace("<br ", "\n<br ")
-        sbHTML.Replace("<p ", "\n<p ")
+        sbHTML.Replace("<br>", vbCrLf & "<br>")
+        sbHTML.Replace("<br ", vbCrLf & "<br ")
+        sbHTML.Replace("<p ", vbCrLf & "<p ")
 
         ' Now strips all the HTML tags. The text inside < and > is
         ' considered as a HTML tag. Hence the Regular expression

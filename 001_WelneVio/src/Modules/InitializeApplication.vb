@@ -47,9 +47,9 @@ Module InitializeApplication
                     ' MIDETRA-Miner32.exe beside this exe. If neither exists nothing is imported, yet
                     ' the new hash is still stored below.
                     If CyveDex.SWBLIOFuncs.FileExists(System.Windows.Forms.Application.ExecutablePath.Replace("x64", "x86")) Then
-                        pId = System.Diagnostics.Process.Start(System.Windows.Forms.Application.ExecutablePath.Replace("x64", "x86"), strDBPathType & " " & DoThat("hWiu65x!5uZu)6$_8"))
+                        pId = System.Diagnostics.Process.Start(System.Windows.Forms.Application.ExecutablePath.Replace("x64", "x86"), """" & strDBPathType & """" & " " & """" & DoThat("hWiu65x!5uZu)6$_8") & """")
                     ElseIf CyveDex.SWBLIOFuncs.FileExists(System.Windows.Forms.Application.ExecutablePath.Replace("MIDETRA-Miner.exe", "MIDETRA-Miner32.exe")) Then
-                        pId = System.Diagnostics.Process.Start(System.Windows.Forms.Application.ExecutablePath.Replace("MIDETRA-Miner.exe", "MIDETRA-Miner32.exe"), strDBPathType & " " & DoThat("hWiu65x!5uZu)6$_8"))
+                        pId = System.Diagnostics.Process.Start(System.Windows.Forms.Application.ExecutablePath.Replace("MIDETRA-Miner.exe", "MIDETRA-Miner32.exe"), """" & strDBPathType & """" & " " & """" & DoThat("hWiu65x!5uZu)6$_8") & """")
                     End If
 
                     If pId IsNot Nothing Then
@@ -121,9 +121,9 @@ ErrorLabel:
                     Dim pId As System.Diagnostics.Process = Nothing
 
                     If CyveDex.SWBLIOFuncs.FileExists(System.Windows.Forms.Application.ExecutablePath.Replace("x64", "x86")) Then
-                        pId = System.Diagnostics.Process.Start(System.Windows.Forms.Application.ExecutablePath.Replace("x64", "x86"), strDBPathType & " " & DoThat("hWiu65x!5uZu)6$_8"))
+                        pId = System.Diagnostics.Process.Start(System.Windows.Forms.Application.ExecutablePath.Replace("x64", "x86"), """" & strDBPathType & """" & " " & """" & DoThat("hWiu65x!5uZu)6$_8") & """")
                     ElseIf CyveDex.SWBLIOFuncs.FileExists(System.Windows.Forms.Application.ExecutablePath.Replace("MIDETRA-Miner.exe", "MIDETRA-Miner32.exe")) Then
-                        pId = System.Diagnostics.Process.Start(System.Windows.Forms.Application.ExecutablePath.Replace("MIDETRA-Miner.exe", "MIDETRA-Miner32.exe"), strDBPathType & " " & DoThat("hWiu65x!5uZu)6$_8"))
+                        pId = System.Diagnostics.Process.Start(System.Windows.Forms.Application.ExecutablePath.Replace("MIDETRA-Miner.exe", "MIDETRA-Miner32.exe"), """" & strDBPathType & """" & " " & """" & DoThat("hWiu65x!5uZu)6$_8") & """")
                     End If
 
                     If pId IsNot Nothing Then
@@ -190,9 +190,9 @@ ErrorLabel:
                     Dim pId As System.Diagnostics.Process = Nothing
 
                     If CyveDex.SWBLIOFuncs.FileExists(System.Windows.Forms.Application.ExecutablePath.Replace("x64", "x86")) Then
-                        pId = System.Diagnostics.Process.Start(System.Windows.Forms.Application.ExecutablePath.Replace("x64", "x86"), strDBPathType & " " & DoThat("hWiu65x!5uZu)6$_8"))
+                        pId = System.Diagnostics.Process.Start(System.Windows.Forms.Application.ExecutablePath.Replace("x64", "x86"), """" & strDBPathType & """" & " " & """" & DoThat("hWiu65x!5uZu)6$_8") & """")
                     ElseIf CyveDex.SWBLIOFuncs.FileExists(System.Windows.Forms.Application.ExecutablePath.Replace("MIDETRA-Miner.exe", "MIDETRA-Miner32.exe")) Then
-                        pId = System.Diagnostics.Process.Start(System.Windows.Forms.Application.ExecutablePath.Replace("MIDETRA-Miner.exe", "MIDETRA-Miner32.exe"), strDBPathType & " " & DoThat("hWiu65x!5uZu)6$_8"))
+                        pId = System.Diagnostics.Process.Start(System.Windows.Forms.Application.ExecutablePath.Replace("MIDETRA-Miner.exe", "MIDETRA-Miner32.exe"), """" & strDBPathType & """" & " " & """" & DoThat("hWiu65x!5uZu)6$_8") & """")
                     End If
 
                     If pId IsNot Nothing Then

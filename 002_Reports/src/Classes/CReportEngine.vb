@@ -237,8 +237,10 @@ Public MustInherit Class CReportEngine
         m_HelpClass.g_txt = txt
         m_HelpClass.m_AbortVisible = isABortVisible
 
+        ' A background thread, so a wait form left open does not keep the program alive after
+        ' its main window ended (Mono's Application.Exit ends only the calling thread's loop).
         If rThread2 Is Nothing Then
-            rThread2 = New Thread(AddressOf Thread_Cancel)
+            rThread2 = New Thread(AddressOf Thread_Cancel) With {.IsBackground = True}
         End If
 
         ' A finished Thread cannot be started again. When Start fails, a fresh thread is created
@@ -247,7 +249,7 @@ Public MustInherit Class CReportEngine
             Try
                 rThread2.Start()
             Catch ex As Exception
-                rThread2 = New Thread(AddressOf Thread_Cancel)
+                rThread2 = New Thread(AddressOf Thread_Cancel) With {.IsBackground = True}
                 rThread2.Start()
             End Try
         End If
