@@ -65,8 +65,8 @@ Friend Class CWelneVioReportEngine
     End Sub
 
     ''' <summary>
-    ''' SYSTEM.Stichtag[,visible]: a date picker within the pool's period (G_Von..G_Bis) that sets
-    ''' the key date.
+    ''' SYSTEM.Stichtag[,visible]: a date picker within the imported pool's period that sets the key
+    ''' date. The period is read again, because a key date set before narrowed G_Von..G_Bis to it.
     ''' </summary>
     Public Overrides Sub AddSystemFilterToReport(ByVal report As Report, ByVal FilterName As String)
         Dim parts() As String = FilterName.Split(","c)
@@ -75,6 +75,7 @@ Friend Class CWelneVioReportEngine
         If report.Filters Is Nothing Then report.Filters = New List(Of CFilter)
         Select Case UCase(name)
             Case "STICHTAG"
+                GBasisDataReport.SetVonAndBis("S_KURS_Imports")
                 Dim von As Date = If(G_Von < DateTimePicker.MinimumDateTime, DateTimePicker.MinimumDateTime, G_Von)
                 Dim bis As Date = If(G_Bis < von, von, G_Bis)
                 report.Filters.Add(New CFilter(name, New DateTimePicker With {.Value = bis}, von, bis, "SetStichtag", Me, visible))

@@ -415,6 +415,7 @@ Public Class Profil
         ' printed too, or once just before the first difference row, which Same tracks.
         If auchUserOhneAbweichungenAndrucken And rs IsNot Nothing Then
             Profilgruppen.StoreProfilInfo(Me, prof, rs, storeProfile, ignoreSecondUser, tabname)
+            Same = False
         End If
 
         ' Both dictionaries are walked as sorted lists in one merge pass. This assumes each lists

@@ -2,6 +2,7 @@ Public Module BRATELIODialogs
 
 
   Public Sub ErrMsgBox(msg As String, Optional title As String = Nothing, Optional doDebugPrint As Boolean = True)
+    If doDebugPrint Then BRATELIODebugPrint(DebType.tERROR, msg)
 
     ' Scheduled runs show nothing, so no dialog blocks an unattended job.
     If Not G_StartedByScheduler Then
@@ -31,6 +32,7 @@ Public Module BRATELIODialogs
   ''' <param name="msg">Inhalt der Info</param>
   ''' <param name="headline">Überschrift - Optional</param>
   Public Sub InfoBox(msg As String, Optional headline As String = "", Optional doDebugPrint As Boolean = True, Optional copyableText As Boolean = False)
+    If doDebugPrint Then BRATELIODebugPrint(DebType.tINFO, msg)
 
     If Not G_StartedByScheduler Then
       If headline = "" Then

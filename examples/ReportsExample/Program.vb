@@ -32,6 +32,9 @@ Module Program
                 Application.Run(New FrmSQL(engine))
             Case "loop"
                 BRATELIOGlobals.G_StartedByScheduler = True
+                ' An unattended run shows no box: its messages go to REX-Log-<user>.txt beside the exe.
+                BRATELIOGlobals.G_LogPfad = home
+                BRATELIOGlobals.G_LogEnabled = True
                 BRATELIOMail.G_SMTPSendUsing = 1
                 BRATELIOMail.G_SMTPServer = args(3)
                 BRATELIOMail.G_SMTPSender = "reports@example.invalid"

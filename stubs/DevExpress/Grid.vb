@@ -91,12 +91,12 @@ Namespace DevExpress.XtraGrid
         Public Sub EndInit() Implements ISupportInitialize.EndInit
         End Sub
 
-        ''' <summary>Writes the visible columns and rows, as shown, to an Excel 2007+ workbook.</summary>
+        ''' <summary>Writes the visible columns and rows, group rows included, as shown, to an Excel 2007+ workbook.</summary>
         Public Sub ExportToXlsx(filePath As String)
             ExcelExport.Write(CType(m_MainView, GridView), filePath, True)
         End Sub
 
-        ''' <summary>Writes the visible columns and rows, as shown, to an Excel 97-2003 workbook.</summary>
+        ''' <summary>Writes the visible columns and rows, group rows included, as shown, to an Excel 97-2003 workbook.</summary>
         Public Sub ExportToXls(filePath As String)
             ExcelExport.Write(CType(m_MainView, GridView), filePath, False)
         End Sub
@@ -117,15 +117,35 @@ Namespace DevExpress.XtraGrid
             For c = 0 To cols.Count - 1
                 header.CreateCell(c).SetCellValue(cols(c).Caption)
             Next
-            For r = 0 To view.RowCount - 1
+            ' Numbers stay numbers; a display format such as "n2" becomes the cell's number format.
+            Dim styles As New Dictionary(Of String, NPOI.SS.UserModel.ICellStyle)
+            For r = 0 To view.m_Display.Count - 1
                 Dim row = sheet.CreateRow(r + 1)
+                Dim h = view.m_Display(r)
+                If h < 0 Then
+                    row.CreateCell(0).SetCellValue(view.m_GroupText(-h - 1).Trim())
+                    Continue For
+                End If
                 For c = 0 To cols.Count - 1
-                    Dim v = view.GetRowCellValue(r, cols(c).FieldName)
+                    Dim v = view.GetRowCellValue(h, cols(c).FieldName)
                     Dim cell = row.CreateCell(c)
-                    If cols(c).DisplayFormat.FormatType = FormatType.None AndAlso (TypeOf v Is Integer OrElse TypeOf v Is Long OrElse TypeOf v Is Short OrElse TypeOf v Is Byte OrElse TypeOf v Is Double OrElse TypeOf v Is Single OrElse TypeOf v Is Decimal) Then
+                    If TypeOf v Is Integer OrElse TypeOf v Is Long OrElse TypeOf v Is Short OrElse TypeOf v Is Byte OrElse TypeOf v Is Double OrElse TypeOf v Is Single OrElse TypeOf v Is Decimal Then
                         cell.SetCellValue(Convert.ToDouble(v))
+                        Dim fmt = cols(c).DisplayFormat.FormatString
+                        Dim m = Text.RegularExpressions.Regex.Match(fmt, "^([nNfF])(\d?)$")
+                        If m.Success Then
+                            Dim digits = If(m.Groups(2).Value = "", 2, CInt(m.Groups(2).Value))
+                            fmt = If(m.Groups(1).Value.ToUpper() = "N", "#,##0", "0") & If(digits > 0, "." & New String("0"c, digits), "")
+                        End If
+                        If cols(c).DisplayFormat.FormatType <> FormatType.None AndAlso fmt <> "" AndAlso Not fmt.Contains("{") Then
+                            If Not styles.ContainsKey(fmt) Then
+                                styles(fmt) = wb.CreateCellStyle()
+                                styles(fmt).DataFormat = wb.CreateDataFormat().GetFormat(fmt)
+                            End If
+                            cell.CellStyle = styles(fmt)
+                        End If
                     Else
-                        cell.SetCellValue(view.GetRowCellDisplayText(r, cols(c).FieldName))
+                        cell.SetCellValue(view.GetRowCellDisplayText(h, cols(c).FieldName))
                     End If
                 Next
             Next
@@ -303,8 +323,8 @@ Namespace DevExpress.XtraGrid.Views.Grid
         Private m_Focused As Integer = GridControl.InvalidRowHandle
         Private m_Syncing As Boolean
         ' Rows of the display: a data handle (>= 0) or a group row (its text in m_GroupText).
-        Private ReadOnly m_Display As New List(Of Integer)
-        Private ReadOnly m_GroupText As New List(Of String)
+        Friend ReadOnly m_Display As New List(Of Integer)
+        Friend ReadOnly m_GroupText As New List(Of String)
         Friend ReadOnly VisibleOrder As New List(Of GridColumn)
 
         Public Sub New()

@@ -61,8 +61,15 @@ Public Class UtilityTests
         Assert.Empty(Directory.GetFiles(m_Dir, "CDT-Log-*.txt"))
         BRATELIOGlobals.G_LogEnabled = True
         BRATELIODebug.BRATELIODebugPrint(BRATELIODebug.DebType.tERROR, "Fehler im Test")
+        ' an unattended run shows no box, so its messages are logged unless the caller says not to
+        BRATELIOGlobals.G_StartedByScheduler = True
+        BRATELIODialogs.ErrMsgBox("Das Feld Mailadresse fehlt")
+        BRATELIODialogs.InfoBox("nicht ins Log", "", False)
+        BRATELIOGlobals.G_StartedByScheduler = False
         Dim log = File.ReadAllText(Directory.GetFiles(m_Dir, "CDT-Log-*.txt").Single())
         Assert.Contains(";1;""Fehler im Test""", log)
+        Assert.Contains(";1;""Das Feld Mailadresse fehlt""", log)
+        Assert.DoesNotContain("nicht ins Log", log)
         BRATELIODebug.BRATELIODeleteFileLog()
         Assert.Empty(Directory.GetFiles(m_Dir, "CDT-Log-*.txt"))
         BRATELIOGlobals.G_LogEnabled = False

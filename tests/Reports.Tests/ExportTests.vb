@@ -34,14 +34,18 @@ Public Class ExportTests
     <Theory>
     <InlineData(".xlsx")>
     <InlineData(".xls")>
-    Public Sub WorkbooksHoldTheVisibleColumnsAndRows(extension As String)
+    Public Sub WorkbooksHoldTheVisibleColumnsAndRowsWithTheirGroups(extension As String)
         Dim file = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & extension)
-        Reports.Export.ExportToExcel(ShownGrid(), file, False)
+        Dim grid = ShownGrid()
+        CType(grid.MainView, GridView).Columns("Nr").GroupIndex = 0
+        Reports.Export.ExportToExcel(grid, file, False)
         Using fs = IO.File.OpenRead(file)
             Dim sheet = WorkbookFactory.Create(fs).GetSheetAt(0)
-            Assert.Equal({"Kunde", "Nr", "Umsatz"}, Enumerable.Range(0, 3).Select(Function(c) sheet.GetRow(0).GetCell(c).StringCellValue).ToArray())
-            Assert.Equal("Beta", sheet.GetRow(2).GetCell(0).StringCellValue)
-            Assert.Equal(2, sheet.LastRowNum)
+            Assert.Equal({"Kunde", "Umsatz"}, Enumerable.Range(0, 2).Select(Function(c) sheet.GetRow(0).GetCell(c).StringCellValue).ToArray())
+            Assert.Equal("Nr: 2", sheet.GetRow(3).GetCell(0).StringCellValue)
+            Assert.Equal("Beta", sheet.GetRow(4).GetCell(0).StringCellValue)
+            Assert.Equal(980.0, sheet.GetRow(4).GetCell(1).NumericCellValue)
+            Assert.Equal(4, sheet.LastRowNum)
         End Using
     End Sub
 End Class

@@ -60,6 +60,13 @@ Public Class LibraryJobTests
         m_Engine.Command({"ReportsExample.exe", "Server=x", "/Report:Kunden.cfg"})
         Dim form = Application.OpenForms.OfType(Of FrmReports)().Last()
         Assert.Equal(3, ShownRows(form))
+        ' the example's engine shows the SQL button, and the headers swap to field names and back to its texts
+        Assert.True(form.btnSQL.Visible)
+        Dim nr = CType(form.gcReportData.MainView, DevExpress.XtraGrid.Views.Grid.GridView).Columns("Nr")
+        form.btnSwapColumnHeader.PerformClick()
+        Assert.Equal("Nr", nr.Caption)
+        form.btnSwapColumnHeader.PerformClick()
+        Assert.Equal("Kundennummer", nr.Caption)
         form.Close()
     End Sub
 

@@ -87,6 +87,10 @@ Public Class ReportTests
         Assert.Equal(#2024-01-15#, G_Bis)
         ' DFIS's profile assignment begins in October 2023, the direct privilege of AMUE2 in 2022
         Assert.Equal(8, Load(G_RE.ExecuteQueryReader(report.GetSelect())).Rows.Count)
+        ' opened again, the picker offers the pool's whole period, not the key date alone
+        Dim again = New Report("Stichtag", 3, Path.Combine(G_RE.m_CfgReportPath, "Report3.cfg"), G_RE, False).Filters.Single()
+        Assert.Equal(#2024-01-01#, CType(again.Cont, System.Windows.Forms.DateTimePicker).MinDate)
+        Assert.Equal(#2024-02-29#, CType(again.Cont, System.Windows.Forms.DateTimePicker).MaxDate)
         GBasisData.SetVonAndBis("S_KURS_Imports")
     End Sub
 
@@ -106,6 +110,10 @@ Public Class ReportTests
         ' the value ranges of the two profiles' FIBU_BUCHEN
         Assert.Contains("0 bis 10000", text)
         Assert.Contains("0 bis 50000", text)
+        ' the report shows the pair's header once, and which privilege a row is about
+        Dim shown = Load(G_RE.ExecuteQueryReader(report.GetSelect())).Rows.Cast(Of DataRow).Where(Function(r) CStr(r("Profil1")) = "P100" AndAlso CStr(r("Profil2")) = "P200").ToList()
+        Assert.Single(shown, Function(r) Convert.ToString(r("Überschrift")) = "Unterschiede:")
+        Assert.Contains(shown, Function(r) Convert.ToString(r("Unterschied1Art")) = "Berechtigung 'FIBU_FREIGABE' fehlt")
     End Sub
 
     <Fact>
@@ -131,5 +139,7 @@ Public Class ReportTests
         Assert.True(groups.Rows.Count >= 3)
         Dim subRows = Table("SELECT count(*) FROM [IKSM-rep].T_KURS_ProfilabweichungenSub")
         Assert.True(CInt(subRows.Rows(0)(0)) > groups.Rows.Count)
+        Dim shown = Load(G_RE.ExecuteQueryReader(report.GetSelect())).Rows.Cast(Of DataRow)
+        Assert.Contains(shown, Function(r) Convert.ToString(r("Unterschied1Art")) = "FIBU_BUCHEN" AndAlso Convert.ToString(r("Unterschied2")).Contains("0 bis 10000"))
     End Sub
 End Class

@@ -457,7 +457,7 @@ Public Class FrmReports
                 Call ErrMsgBox(SWBLFMT1("ReportEngine_56", ex.Message, "Libs"), Nothing, True)
                 m_ReportEngine.CloseSplashScreen()
             Else
-                Throw
+                Call ErrMsgBox(ex.Message, Nothing, True)
             End If
 
         Finally
