@@ -40,13 +40,14 @@ Public Module BRATELIOConversions
             Tag = Mid(d, 1, inpos1 - 1)
             Monat = Mid(d, inpos1 + 1, inpos2 - inpos1 - 1)
             Jahr = Mid(d, inpos2 + 1, inpos3 - inpos2 - 1)
-            ret = DateSerial(CInt(Jahr), CInt(Monat), CInt(Tag)) & IIf(CDate(d) <> DateSerial(CInt(Jahr), CInt(Monat), CInt(Tag)), " " & Hour(CDate(d)) & ":" & Minute(CDate(d)) & ":" & Second(CDate(d)), "")
+            ' A time after the year is taken over as written.
+            ret = DateSerial(CInt(Jahr), CInt(Monat), CInt(Tag)) & IIf(inpos3 <= Len(d), " " & Mid(d, inpos3 + 1), "")
         End If
         ' Results before 1900 are replaced by the start of 1900, keeping the time of day from the
         ' input.
         If ret < DateSerial(1900, 1, 1) Then
             ' krasse Vergangenheit abfangen und versuchen ohne Datum zu erzeugen
-            ret = CDate(DateSerial(1900, 1, 1) & " " & Hour(CDate(d)) & ":" & Minute(CDate(d)) & ":" & Second(CDate(d)))
+            ret = CDate(DateSerial(1900, 1, 1) & " " & Hour(ret) & ":" & Minute(ret) & ":" & Second(ret))
         End If
 ende:
         ConvGermanDate = ret

@@ -66,9 +66,9 @@ Public Module BRATELIOMail
             If G_SMTPPW <> "" Then
                 cdoconf.item("http://schemas.microsoft.com/cdo/configuration/sendpassword") = G_SMTPPW
             End If
-            ' Any value of zero or more turns SSL on, because the field is always written as 1.
+            ' A value of zero or more is written as set: 1 sends with SSL, 0 without.
             If G_SMTPSSL >= 0 Then
-                cdoconf.item("http://schemas.microsoft.com/cdo/configuration/smtpusessl") = 1
+                cdoconf.item("http://schemas.microsoft.com/cdo/configuration/smtpusessl") = G_SMTPSSL
             End If
             ' Update commits the configuration fields, so it must run before the message is sent.
             cdoconf.Update()

@@ -18,7 +18,7 @@ Public Module BRATELIOProcess
       Else
         Dim un As String = ""
         pr.GetOwner(un)
-        If un = usrname Then pr.Terminate()
+        If un = usrname Then pr.Terminate() : BRATELIOTerminateExe = True
       End If
     Next
 

@@ -36,7 +36,7 @@ Public Module BRATELIOStringFuncs
                 Select Case Mid(txt, i, 1)
                     Case "a" To "z", "A" To "Z"
                         startPos = i
-                        While i < Len(txt)
+                        While i <= Len(txt)
                             Select Case Mid(txt, i, 1)
                                 Case "a" To "z", "A" To "Z", "0" To "9", Is >= "_"
                                 Case Else
@@ -47,7 +47,7 @@ Public Module BRATELIOStringFuncs
                         Dim e As Long = i
                         Dim s As String = ""
                         If startPos > 1 Then s = Left(txt, startPos - 1)
-                        If e < Len(txt) Then s &= Mid(txt, e)
+                        If e <= Len(txt) Then s &= Mid(txt, e)
                         txt = s
                         fnd = True
                         Exit For
@@ -318,7 +318,7 @@ Public Module BRATELIOStringFuncs
 
         Dim i As Integer = 0
         While i < Len(codeValRet)
-            If i < Len(codeValRet) - 1 AndAlso (Mid(codeValRet, i + 1, 1) = Chr(13) Or Mid(codeValRet, i + 1, 1) = Chr(10)) Then
+            If Mid(codeValRet, i + 1, 1) = Chr(13) Or Mid(codeValRet, i + 1, 1) = Chr(10) Then
                 Exit While
             End If
             i += 1

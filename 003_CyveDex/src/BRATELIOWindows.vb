@@ -12,11 +12,14 @@ Public Module BRATELIOWindows
         SaveWindowSize(f)
     End Sub
     Public Sub SaveWindowPosition(ByVal f As Form)
-        SaveSetting(BRATELIOGlobals.G_ProgramNameShort, "WinExt", f.Name & "_Pos", f.Left & "," & f.Top)
+        ' A minimized or maximized form keeps its normal bounds in RestoreBounds.
+        Dim b As Rectangle = IIf(f.WindowState = FormWindowState.Normal, f.Bounds, f.RestoreBounds)
+        SaveSetting(BRATELIOGlobals.G_ProgramNameShort, "WinExt", f.Name & "_Pos", b.Left & "," & b.Top)
     End Sub
 
     Public Sub SaveWindowSize(ByVal f As Form)
-        SaveSetting(BRATELIOGlobals.G_ProgramNameShort, "WinExt", f.Name & "_Size", f.Width & "," & f.Height)
+        Dim b As Rectangle = IIf(f.WindowState = FormWindowState.Normal, f.Bounds, f.RestoreBounds)
+        SaveSetting(BRATELIOGlobals.G_ProgramNameShort, "WinExt", f.Name & "_Size", b.Width & "," & b.Height)
     End Sub
     ''' <summary>
     ''' Size must be loaded first, because position clamping uses the form's Width and Height.

@@ -53,9 +53,9 @@ Public Class SWBLCCfgReader
                     m_Text = InsertText(m_Text, vbCrLf & par & "=" & v, opos + 1)
                     Exit Sub
                 ElseIf Mid(m_Text, opos, 1) = "[" Then
-                    m_Text = InsertText(m_Text, par & "=" & v & vbCrLf, pos)
+                    m_Text = InsertText(m_Text, par & "=" & v & vbCrLf, opos)
                     Exit Sub
-                ElseIf UCase(Mid(m_Text, opos, Len(par))) = UCase(par) Then
+                ElseIf UCase(Mid(m_Text, opos, Len(par))) = UCase(par) AndAlso InStr("= " & vbTab, Mid(m_Text, opos + Len(par), 1)) > 0 Then
                     m_Text = RemoveTextUntilEndOfLine(m_Text, opos)
                     m_Text = InsertText(m_Text, par + "=" & v, opos)
                     Exit Sub
@@ -76,7 +76,8 @@ Public Class SWBLCCfgReader
         If pos > 0 Then
             Do
                 opos = FindNextLineStart(m_Text, pos)
-                If UCase(Mid(m_Text, opos, Len(par))) = UCase(par) Then Return True
+                If Mid(m_Text, opos, 1) = "[" Then Exit Do
+                If UCase(Mid(m_Text, opos, Len(par))) = UCase(par) AndAlso InStr("= " & vbTab, Mid(m_Text, opos + Len(par), 1)) > 0 Then Return True
 
                 pos = opos
             Loop Until opos < 0 Or opos >= Len(m_Text)
@@ -89,7 +90,8 @@ Public Class SWBLCCfgReader
         If pos > 0 Then
             Do
                 opos = FindNextLineStart(m_Text, pos)
-                If UCase(Mid(m_Text, opos, Len(par))) = UCase(par) Then
+                If Mid(m_Text, opos, 1) = "[" Then Exit Do
+                If UCase(Mid(m_Text, opos, Len(par))) = UCase(par) AndAlso InStr("= " & vbTab, Mid(m_Text, opos + Len(par), 1)) > 0 Then
                     m_Text = RemoveTextUntilEndOfLine(m_Text, opos)
                     Exit Sub
                 End If
@@ -164,7 +166,7 @@ NextLoop:
             End If
             Sv = UCase(GetNextToken(s, pos))
 
-            If m_Vars(t) = Sv Then  ' condition is true
+            If UCase(m_Vars(t)) = Sv Then  ' condition is true
                 Dim found As Boolean, closed As Boolean
                 found = False
                 closed = False
@@ -404,10 +406,12 @@ NextLoop:
 
     Function GetCFG(ByVal fName As String, Optional dontInitialize As Boolean = False) As Boolean
         fName = Replace(fName, "\.\", "\")
+        ' A new load starts with no files loaded, as it starts with no lines.
+        If Not dontInitialize Then m_LoadedFiles = New Collection
         If Not CollectionStringExists(m_LoadedFiles, GetFileNameAndPath(fName) & "_subst." & GetFileExtension(fName)) AndAlso FileExists(GetFileNameAndPath(fName) & "_subst." & GetFileExtension(fName)) Then
             fName = GetFileNameAndPath(fName) & "_subst." & GetFileExtension(fName)
         End If
-        m_LoadedFiles.Add(fName, fName)
+        If Not CollectionStringExists(m_LoadedFiles, fName) Then m_LoadedFiles.Add(fName, fName)
         Dim s As String
 
         s = ""
@@ -550,6 +554,8 @@ NextLoop:
         End If
         If sec <> "" Then
             m_Text = m_Text + vbCrLf + "[" + sec + "]"
+            m_Lines.Add("[" + sec + "]")
+            m_Sec.Add("[" + sec + "]")
         End If
         Do Until sr.EndOfStream
             s = sr.ReadLine()
@@ -777,8 +783,8 @@ L0:
                 i = i + 1
                 While i <= m_Lines.Count
                     If Left(m_Lines(i), 1) <> "[" Then
-                        If Left(m_Lines(i), Len(s) + 1) = s + "=" Then
-                            GetSectionValue = Trim(Mid(m_Lines(i), Len(s) + 2))
+                        If InStr(m_Lines(i), "=") > 0 AndAlso Trim(Left(m_Lines(i), InStr(m_Lines(i), "=") - 1)) = s Then
+                            GetSectionValue = Trim(Mid(m_Lines(i), InStr(m_Lines(i), "=") + 1))
                             Exit Function
                         Else
                             i = i + 1
@@ -799,7 +805,7 @@ L0:
                 i = i + 1
                 While i <= m_Lines.Count
                     If Left(m_Lines(i), 1) <> "[" Then
-                        If Left(m_Lines(i), Len(s) + 1) = s + "=" Then
+                        If InStr(m_Lines(i), "=") > 0 AndAlso Trim(Left(m_Lines(i), InStr(m_Lines(i), "=") - 1)) = s Then
                             m_Lines.Add(s + "=" + v, , i)
                             m_Lines.Remove(i + 1)
 

@@ -60,6 +60,9 @@ Public Class SWBLCLZW
     End Function
     Private Sub InitializeDictionary()
         Dim i As Integer
+        ' Each Compress or Decompress starts from a fresh dictionary.
+        ReDim arr(32)
+        flgFirstTime = True
         ' With the default 2 bytes, 2^16 = 65536 single-character entries are seeded, and every
         ' IsExists or GetIndexOf call scans them linearly.
         For i = 0 To 2 ^ (m_CharacterBytesCount * 8) - 1

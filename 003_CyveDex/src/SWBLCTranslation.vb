@@ -442,7 +442,8 @@ L1:
                 'This is mostly only used for the power error text, which is on
                 'datasource particular!
                 If convertParams = True AndAlso s.IndexOf("%1") >= 0 Then
-                    For i As Integer = 1 To 10
+                    ' %10 goes first, so %1 does not take its first two characters.
+                    For i As Integer = 10 To 1 Step -1
                         s = s.Replace("%" & i, "{" & i - 1 & "}")
                     Next
                 End If

@@ -8,7 +8,7 @@ Public Module SWBLDB
     ''' </summary>
     Private Function MakeDBDate(ByVal d As Date) As String
         Dim ret As String
-        ret = Format(d, "yyyy-MM-dd HH:mm:ss")
+        ret = Format(d, "yyyy-MM-dd HH\:mm\:ss")
         Return ret
     End Function
     ''' <summary>
@@ -144,7 +144,7 @@ Public Module SWBLDB
                     Dim hh As Integer = IIf(Left(v(4).ToString, 1) = "R", Hour(d) + CInt(Mid(v(4).ToString, 2)), v(4).ToString)
                     Dim nn As Integer = IIf(Left(v(5).ToString, 1) = "R", Minute(d) + CInt(Mid(v(5).ToString, 2)), v(5).ToString)
                     Dim ss As Integer = IIf(Left(v(6).ToString, 1) = "R", Second(d) + CInt(Mid(v(6).ToString, 2)), v(6).ToString)
-                    Dim outdt As Date = DateSerial(yy, mm, dd) & " " & TimeSerial(hh, nn, ss)
+                    Dim outdt As Date = DateSerial(yy, mm, dd).AddHours(hh).AddMinutes(nn).AddSeconds(ss)
                     If isSQL Then
                         replText = GetDBDate(outdt)
                     ElseIf isFilename Then

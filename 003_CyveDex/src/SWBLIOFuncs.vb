@@ -66,8 +66,8 @@ L0:
       .Send()
     End With
 
-    ' Ready state 4 means the request has completed.
-    If xmlhttp.readyState = 4 Then
+    ' Ready state 4 means the request has completed; status 200 that the address was found.
+    If xmlhttp.readyState = 4 AndAlso xmlhttp.status = 200 Then
       URLExists = True
 
       sz = CType(xmlhttp.getResponseHeader("Content-Length"), Long)
@@ -122,7 +122,7 @@ L0:
     Dim f As String = ""
     Dim path As String = ""
     SWBLIOFuncs.fileSplit(fn, path, f, ext)
-    GetFilePath = Left(path, Len(path) - 1)
+    GetFilePath = Left(path, Math.Max(Len(path) - 1, 0))
   End Function
 
   'Extrahiert Dateiname und Verzeichnispfad aus einer Datei

@@ -56,7 +56,8 @@ Public Module SWBLUNC
 
         '   The WNetGetConnection function retrieves the name of the network resource
         '   associated with a local device.
-        lReturn = WNetGetConnection(sLocalPath, sTemp, Len(sTemp))
+        ' Only the drive (e.g. "Z:") names the connection; the rest of the path is appended below.
+        lReturn = WNetGetConnection(Left(sLocalPath, 2), sTemp, Len(sTemp))
 
         '   Handle the return code from WNetGetConnection.
         Select Case lReturn
@@ -83,7 +84,7 @@ Public Module SWBLUNC
         ' just the share name.
         If Len(sMessage) = 0 Then
             '   Replace the null string character.
-            GetUNCPath = Trim(Replace(Left(sTemp, Len(sTemp)), vbNullChar, ""))
+            GetUNCPath = Trim(Replace(Left(sTemp, Len(sTemp)), vbNullChar, "")) & Mid(sLocalPath, 3)
         Else
             GetUNCPath = sLocalPath
         End If
@@ -163,7 +164,7 @@ L0:     Return False
             uPath = UCase(uncPath)
 
             For X = 0 To mNumUsedDrives - 1
-                If mMappedDrives(X) = Left(uPath, Len(mMappedDrives(X))) Then
+                If mMappedDrives(X) = Left(uPath, Len(mMappedDrives(X))) AndAlso InStr("\", Mid(uPath, Len(mMappedDrives(X)) + 1, 1)) > 0 Then
                     Return mUsedDriveLetters(X) & Mid(uncPath, Len(mMappedDrives(X)) + 1)
                 End If
             Next

@@ -63,4 +63,39 @@ Public Class CfgReaderTests
         Assert.Equal("/tmp/x", back.GetValue("LOG", "LogPath"))
         Assert.Equal(New List(Of String) From {"Database", "LOG"}, back.GetSections())
     End Sub
+
+    <Fact>
+    Public Sub EntriesStayInTheirOwnSection()
+        Dim cfg As New SWBLCCfgReader(CType(Nothing, Text.Encoding))
+        cfg.m_Text = "[Leer]" & vbCrLf & "[LOG]" & vbCrLf & "LogPathAlt=/alt" & vbCrLf & "Level=1"
+        cfg.SetEntry("Leer", "Neu", "x")
+        Assert.False(cfg.ParameterExists("Leer", "Level"))
+        Assert.True(cfg.ParameterExists("LOG", "Level"))
+        cfg.RemoveEntry("Leer", "Level")
+        cfg.SetEntry("LOG", "LogPath", "/p")
+        Dim p = Path.Combine(m_Dir, "sections.cfg")
+        Assert.True(cfg.WriteCFG(p))
+        Dim back As New SWBLCCfgReader(Text.Encoding.UTF8)
+        Assert.True(back.GetCFG(p))
+        Assert.Equal("x", back.GetValue("Leer", "Neu"))
+        Assert.Equal("/alt", back.GetValue("LOG", "LogPathAlt"))
+        Assert.Equal("/p", back.GetValue("LOG", "LogPath"))
+        Assert.Equal("1", back.GetValue("LOG", "Level"))
+    End Sub
+
+    <Fact>
+    Public Sub CaseBranchesOverridesAndInsertedFilesAreRead()
+        Dim p = Write("Umgebung.cfg", "CASE Umgebung = test", "[Umgebung]", "Name=Test", "CASE END", "[LOG]", "Level = 1")
+        Write("Umgebung_indiv.cfg", "[LOG]", "Level=9")
+        Dim extra = Write("extra.txt", "Farbe=blau")
+        Dim cfg As New SWBLCCfgReader(Text.Encoding.UTF8)
+        cfg.AddVar("Umgebung", "test")
+        Assert.True(cfg.GetCFG(p))
+        Assert.True(cfg.GetCFG(p))
+        Assert.Equal("Test", cfg.GetValue("Umgebung", "Name"))
+        Assert.Equal("9", cfg.GetValue("LOG", "Level"))
+        Assert.True(cfg.InsertCFG(extra, "Extra"))
+        Assert.Equal("blau", cfg.GetValue("Extra", "Farbe"))
+        Assert.Equal("9", cfg.GetValue("LOG", "Level"))
+    End Sub
 End Class

@@ -23,6 +23,21 @@ Public Class SqlTranslateVariablesTests
         Assert.Equal("convert(datetime, '2024-02-29 00:00:00', 120)", SWBLDB.SQLTranslateVariables("#Date R0/R0/L#", m_Vars, False, True, m_Day).Trim())
         Assert.Equal("convert(datetime, '2025-01-11 00:00:00', 120)", SWBLDB.SQLTranslateVariables("#Date R1/01/R1#", m_Vars, False, True, m_Day).Trim())
         Assert.Equal("convert(datetime, '2024-02-10 09:00:00', 120)", SWBLDB.SQLTranslateVariables("#Datetime R0/R0/R0 R1:00:00#", m_Vars, False, True, m_Day).Trim())
+        ' past midnight the day moves on
+        Assert.Equal("convert(datetime, '2024-02-11 04:30:00', 120)", SWBLDB.SQLTranslateVariables("#Datetime R0/R0/R0 R20:R0:00#", m_Vars, False, True, m_Day).Trim())
+    End Sub
+
+    <Fact>
+    Public Sub DateLiteralsKeepTheirColonsUnderAnyCulture()
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Dim dotted = CType(culture.Clone(), Globalization.CultureInfo)
+        dotted.DateTimeFormat.TimeSeparator = "."
+        Threading.Thread.CurrentThread.CurrentCulture = dotted
+        Try
+            Assert.Equal("convert(datetime, '2024-02-10 08:30:00', 120)", SWBLDB.GetDBDate(m_Day).Trim())
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
     End Sub
 
     <Fact>

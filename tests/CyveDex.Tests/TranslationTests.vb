@@ -14,6 +14,13 @@ Public Class TranslationTests
     End Sub
 
     <Fact>
+    Public Sub TenParametersBecomeTheirPlaces()
+        Dim table As New Dictionary(Of String, String)
+        Assert.True(New SWBLCTranslation().ExtractString("Liste_1 %1 %2 %3 %4 %5 %6 %7 %8 %9 %10", table))
+        Assert.Equal("{0} {1} {2} {3} {4} {5} {6} {7} {8} {9}", table("LISTE_1"))
+    End Sub
+
+    <Fact>
     Public Sub UnknownKeyIsMarkedMissing()
         Assert.Contains("***MISSING***", BRATELIOTranslation.SWBLFMT0("NoSuchKey_1", "Libs"))
     End Sub

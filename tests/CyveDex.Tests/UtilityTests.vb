@@ -23,6 +23,70 @@ Public Class UtilityTests
         Dim unpacker As New SWBLCLZW
         unpacker.CharacterBytesCount(1)
         Assert.Equal(text, unpacker.Decompress(packed))
+        ' the same coders again give the same results
+        Assert.Equal(packed, packer.Compress(text, count, codes))
+        Assert.Equal(text, unpacker.Decompress(packed))
+    End Sub
+
+    <Fact>
+    Public Sub TextHelpersKeepTheEndOfTheText()
+        Assert.Equal(")", BRATELIOStringFuncs.RemoveVariableNames("abc)"))
+        Assert.Equal("1+", BRATELIOStringFuncs.RemoveVariableNames("1+x"))
+        Dim sql = "SELECT 1" & vbLf
+        Assert.Equal("SELECT 1", BRATELIOStringFuncs.GetNextLine(sql))
+        Assert.Equal("", SWBLIOFuncs.GetFilePath("a.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub GermanDatesAreReadUnderAnyCulture()
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-US")
+        Try
+            Assert.Equal(#2024-12-25 10:20:30#, BRATELIOConversions.ConvGermanDate("25.12.2024 10:20:30"))
+            Assert.Equal(#2024-12-25#, BRATELIOConversions.ConvGermanDate("25.12.2024"))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub MailWithSslSetToZeroGoesToAPlainServer()
+        Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        listener.Start()
+        Dim received As String = ""
+        ' a plain SMTP server without STARTTLS, for one mail
+        Dim server = Threading.Tasks.Task.Run(
+            Sub()
+                Using client = listener.AcceptTcpClient(), stream = client.GetStream(), r As New StreamReader(stream), w As New StreamWriter(stream) With {.AutoFlush = True, .NewLine = vbCrLf}
+                    w.WriteLine("220 test")
+                    Dim line = r.ReadLine()
+                    While line IsNot Nothing AndAlso Not line.StartsWith("QUIT")
+                        If line.StartsWith("DATA") Then
+                            w.WriteLine("354 go")
+                            line = r.ReadLine()
+                            While line <> "."
+                                received &= line & vbLf
+                                line = r.ReadLine()
+                            End While
+                        End If
+                        w.WriteLine("250 ok")
+                        line = r.ReadLine()
+                    End While
+                    w.WriteLine("221 bye")
+                End Using
+            End Sub)
+        BRATELIOMail.G_SMTPServer = "127.0.0.1"
+        BRATELIOMail.G_SMTPPort = CType(listener.LocalEndpoint, Net.IPEndPoint).Port
+        BRATELIOMail.G_SMTPSender = "reports@example.invalid"
+        BRATELIOMail.G_SMTPSSL = 0
+        Try
+            Assert.True(BRATELIOMail.BRATELIOSendMail("info@example.invalid", "Umsatz", "Anbei"))
+            Assert.True(server.Wait(10000))
+        Finally
+            BRATELIOMail.G_SMTPSSL = -1
+            listener.Stop()
+        End Try
+        Assert.Contains("Subject: Umsatz", received)
     End Sub
 
     <Fact>
