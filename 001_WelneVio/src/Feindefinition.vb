@@ -32,9 +32,8 @@ Public Class Feindefinition
                 ' line.
                 info = m_Txt & " " & m_BREC_ZUO_PRFG_KZ & " " & IIf(m_Attr, vbCrLf & Space(33), "")
             Else
-                ' m_Eigenschaft must be at most 13 characters, because Space raises on a
-                ' negative count. The value is padded to 20 but never cut.
-                info = m_Eigenschaft & Space(13 - Len(m_Eigenschaft)) & m_Wert & Space(IIf(Len(m_Wert) < 20, 20 - Len(m_Wert), 0)) & " " & m_BREC_ZUO_PRFG_KZ & " "
+                ' The property name is padded to 13 and the value to 20, but neither is cut.
+                info = m_Eigenschaft & Space(IIf(Len(m_Eigenschaft) < 13, 13 - Len(m_Eigenschaft), 0)) & m_Wert & Space(IIf(Len(m_Wert) < 20, 20 - Len(m_Wert), 0)) & " " & m_BREC_ZUO_PRFG_KZ & " "
             End If
             erg = info & IIf(m_Attr, m_ENFG & "    " & m_AEND & "    " & m_LOES & "    " & m_DRCK & "    " & m_EXPO & "    " & m_GRPK & "    " & m_AUSF, "")
         End If

@@ -114,7 +114,7 @@ Public Class Privileg
                                 End With
                                 myEig = Nothing
                             Next
-                            oeTab = Nothing
+                            oeTab = New DataTable
                         Else
                             AddEigenschaft2(e)
                         End If
@@ -182,7 +182,7 @@ Public Class Privileg
             ' difference in Comp.
             If fds.m_FD1_Aktiv Or fds.m_FD2_Aktiv Or fds.m_FD3_Aktiv Then
                 If Not m_Feindefintionssatz.ContainsKey(fds.m_CompStr) Then
-                    m_Feindefintionssatz.Add(UCase$(fds.m_CompStr), fds)
+                    m_Feindefintionssatz.Add(fds.m_CompStr, fds)
                 End If
             End If
         End If
@@ -278,9 +278,10 @@ Public Class Privileg
         If oneLine Then
             If storeUrsprung Then
                 ' The origin text is shown only if it differs from the one passed in, so repeated
-                ' origins across consecutive privileges appear once.
+                ' origins across consecutive privileges appear once. It follows the special-privilege
+                ' header.
                 If compUrsprung <> m_UrsprungText Then
-                    s = m_UrsprungText
+                    s &= m_UrsprungText
                 End If
             End If
             ' The flags line is written only if some flag differs from its unset value. For m_NGTN
@@ -656,7 +657,7 @@ Public Class Privileg
             Dim myFDefS As New FeindefinitionsSatz
             myFDefS.Copy(fs)
             ' Fine definition sets are stored under the upper-cased comparison string.
-            m_Feindefintionssatz.Add(UCase$(myFDefS.m_CompStr), myFDefS)
+            m_Feindefintionssatz.Add(myFDefS.m_CompStr, myFDefS)
             fs = Nothing
         Next
 

@@ -207,16 +207,16 @@ Public Class Profil
                 ' The responsible person is appended only when the column exists and holds
                 ' something other than "" or "Unbekannt".
                 If DbStuff.FieldExists(rs, "Verantwortlich1") AndAlso
-                    (rs.Item("Verantwortlich1") <> "" And
-                    rs.Item("Verantwortlich1") <> "Unbekannt") Then
+                    (rs.Item("Verantwortlich1").ToString <> "" And
+                    rs.Item("Verantwortlich1").ToString <> "Unbekannt") Then
                     priv_Ursprung_2 = priv_Ursprung_2 & " Zust: " & rs.Item("Verantwortlich1")
                 End If
             Else
                 priv_Ursprung_2 = Convert.ToString(rs.Item("Ursprung1"))
                 priv_Ursprungsname = Convert.ToString(rs.Item("Ursprung1"))
                 If DbStuff.FieldExists(rs, "Verantwortlich1") AndAlso
-                    (rs.Item("Verantwortlich1") <> "" And
-                    rs.Item("Verantwortlich1") <> "Unbekannt") Then
+                    (rs.Item("Verantwortlich1").ToString <> "" And
+                    rs.Item("Verantwortlich1").ToString <> "Unbekannt") Then
                     priv_Ursprung_2 = priv_Ursprung_2 & " Zust: " & rs.Item("Verantwortlich1")
                 End If
             End If

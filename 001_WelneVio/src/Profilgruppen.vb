@@ -54,12 +54,12 @@ Module Profilgruppen
             dr("Unterschied1") = p1.GetUsers
             If Not p2 Is Nothing Then
                 dr("Profil2") = p2.m_Profilnummer
-                ' With ignoreSecondUser, p2's users overwrite p1's in Unterschied1, and
+                ' With ignoreSecondUser, p2's users are left out: Unterschied1 keeps p1's and
                 ' Unterschied2 stays unset.
                 If Not ignoreSecondUser Then
                     dr("Unterschied2") = p2.GetUsers
                 Else
-                    dr("Unterschied1") = p2.GetUsers
+                    dr("Unterschied1") = p1.GetUsers
                 End If
             End If
             dt.Rows.Add(dr)

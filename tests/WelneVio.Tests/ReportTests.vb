@@ -74,6 +74,9 @@ Public Class ReportTests
         grid.DataSource = Load(G_RE.ExecuteQueryReader(report.Filters(0).SSelect))
         G_RE.FillUpSelTable(report.Filters(0).RepTabName, report.Filters(0).Feldname, view, report.Filters(0).Feldname2)
         Assert.Equal(6, Load(G_RE.ExecuteQueryReader(report.GetSelect())).Rows.Count)
+        ' a list whose selection is required gives nothing without one
+        G_RE.FillUpSelTable(report.Filters(0).RepTabName, report.Filters(0).Feldname, view, report.Filters(0).Feldname2, "", True)
+        Assert.Equal(0, Load(G_RE.ExecuteQueryReader(report.GetSelect())).Rows.Count)
     End Sub
 
     <Fact>
@@ -125,6 +128,18 @@ Public Class ReportTests
                      rows.Rows.Cast(Of DataRow).Select(Function(r) String.Join(":", r.ItemArray)).ToArray())
         Assert.Equal(12, CInt(Table("SELECT count(*) FROM [IKSM-rep].T_KURS_UserPrivilegien").Rows(0)(0)))
         Assert.Equal("4711", CStr(Table("SELECT MA_ID FROM [IKSM-rep].T_MA_USER WHERE USER_ID = 'AMUE, AMUE2'").Rows(0)(0)))
+    End Sub
+
+    <Fact>
+    Public Sub UserIdsOfAPersonAreEachListedOnce()
+        SqlStartTests.Scalar(m_Cs, "INSERT INTO [IKSM-rep].KURS_USER_T VALUES ('XYZ12', '9001', '2020-01-01', '3000-12-31'), ('XYZ1', '9001', '2020-01-01', '3000-12-31'), ('XYZ12', '9001', '2021-01-01', '3000-12-31')")
+        Try
+            AliasErzeugen()
+            Assert.Equal("XYZ12, XYZ1", CStr(Table("SELECT USER_ID FROM [IKSM-rep].T_MA_USER WHERE MA_ID = '9001'").Rows(0)(0)))
+        Finally
+            SqlStartTests.Scalar(m_Cs, "DELETE FROM [IKSM-rep].KURS_USER_T WHERE PERSONEN_NR = '9001'")
+            AliasErzeugen()
+        End Try
     End Sub
 
     <Fact>

@@ -16,10 +16,14 @@ Public Class RewriteTests
         Assert.Equal("SELECT A.x FROM [IKSM-r].T_A AS A INNER JOIN [IKSM-r].T_B AS B ON A.id = B.id",
                      m_Sql.ParseSelect("SELECT A.x FROM T_A AS A INNER JOIN T_B AS B ON A.id = B.id"))
         Assert.Equal("insert into [IKSM-r].T_X (a) select top 100000000000 a FROM [IKSM-r].T_Y", m_Sql.ParseSelect("INSERT INTO T_X (a) SELECT a FROM T_Y"))
-        Assert.Equal("TRUNCATE TABLE [IKSM-r].T_MA_USER", m_Sql.ParseSelect("DELETE FROM T_MA_USER"))
+        Assert.Equal("DELETE FROM [IKSM-r].T_MA_USER WHERE MA_ID = '1'", m_Sql.ParseSelect("DELETE FROM T_MA_USER WHERE MA_ID = '1'"))
+        Assert.Equal("DELETE FROM T_MA_USER WHERE MA_ID = '1'", m_Local.ParseSelect("DELETE FROM T_MA_USER WHERE MA_ID = '1'"))
+        Assert.Equal("TRUNCATE TABLE [IKSM-r].T_MA_USER", m_Sql.ParseSelect("DELETE * FROM T_MA_USER"))
+        Assert.Equal("insert into [IKSM-r].[T_X] (a) select DISTINCT top 100000000000 a FROM [IKSM-r].[T_Y] WHERE (T_Y.bis) is null", m_Sql.ParseSelect("INSERT INTO [T_X] (a) SELECT DISTINCT a FROM [T_Y] WHERE (T_Y.bis)=0"))
         Assert.Equal("TRUNCATE TABLE [IKSM-r].T_ProcessPlus", m_Sql.ParseSelect("TRUNCATE TABLE [dbo].T_ProcessPlus"))
         Assert.Equal("select * FROM [S].T where x in (select y FROM [S].V)", m_Sql.InsertSchemaAfterFrom("select * from T where x in (select y from V)", "S"))
         Assert.Equal("select * from T left JOIN [S].U on 1=1 join (SELECT 1) z", m_Sql.InsertSchemaAfterJoin("select * from T left join U on 1=1 join (SELECT 1) z", "S"))
+        Assert.Equal("select * from T JOIN [S].[U] on 1=1", m_Sql.InsertSchemaAfterJoin("select * from T join [U] on 1=1", "S"))
     End Sub
 
     <Fact>
@@ -34,6 +38,7 @@ Public Class RewriteTests
     Public Sub FunctionCallsArePointedAtDboOnce()
         Assert.Equal("SELECT dbo.ugrzogrz(a, b) AS g FROM [IKSM-r].T", m_Sql.ParseSelect("SELECT ugrzogrz(a, b) AS g FROM T"))
         Assert.Equal("SELECT dbo.ugrzogrz(a, b) AS g FROM [IKSM-r].T", m_Sql.ParseSelect("SELECT dbo.ugrzogrz(a, b) AS g FROM T"))
+        Assert.Equal("SELECT dbo.ugrzogrz(a, b) AS g FROM T", m_Local.ParseSelect("SELECT dbo.ugrzogrz(a, b) AS g FROM T"))
     End Sub
 
     <Fact>

@@ -14,7 +14,7 @@ Public Class ImportDbUtils
     Private Shared Function ConvertOdbcTypeToDbType(oAdodbType As DataTypeEnum) As SqlDbType
         Select Case oAdodbType
             Case DataTypeEnum.adBigInt
-                Return SqlDbType.Int
+                Return SqlDbType.BigInt
             Case DataTypeEnum.adBinary
                 Return SqlDbType.Binary
             Case DataTypeEnum.adBoolean
@@ -45,6 +45,18 @@ Public Class ImportDbUtils
                 Return SqlDbType.NVarChar
             Case DataTypeEnum.adVarWChar
                 Return SqlDbType.NVarChar
+            Case DataTypeEnum.adWChar
+                Return SqlDbType.NChar
+            Case DataTypeEnum.adSingle
+                Return SqlDbType.Real
+            Case DataTypeEnum.adCurrency
+                Return SqlDbType.Money
+            Case DataTypeEnum.adUnsignedTinyInt
+                Return SqlDbType.TinyInt
+            Case DataTypeEnum.adGUID
+                Return SqlDbType.UniqueIdentifier
+            Case DataTypeEnum.adLongVarBinary
+                Return SqlDbType.Image
             Case Else
                 Return oAdodbType
         End Select
@@ -136,6 +148,9 @@ Public Class ImportDbUtils
                     Else
                         destinationCreateTableSql &= "[" & iDataInfoRow("ColumnName") & "] " & Regex.Replace(OdbcDataType.ToString(), "VarChar", "VarChar(max)", RegexOptions.IgnoreCase)
                     End If
+                    ' Fixed-length and decimal columns take the source's length, precision and scale.
+                    If OdbcDataType = SqlDbType.Char Or OdbcDataType = SqlDbType.NChar Or OdbcDataType = SqlDbType.Binary Then destinationCreateTableSql &= "(" & iDataInfoRow("ColumnSize") & ")"
+                    If OdbcDataType = SqlDbType.Decimal Then destinationCreateTableSql &= "(" & iDataInfoRow("NumericPrecision") & ", " & iDataInfoRow("NumericScale") & ")"
                 Else
                     destinationCreateTableSql &= "[" & iDataInfoRow("ColumnName") & "] " + "TEXT"
                 End If

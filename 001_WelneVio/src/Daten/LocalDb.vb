@@ -100,7 +100,7 @@ Namespace Daten
                 ' DATABASE fails while connections are open. The batch starts with DECLARE, so no
                 ' USE is sent before it.
                 ExecuteCommandNonQuery(String.Format("DECLARE @DatabaseName nvarchar(50)
-                                                                SET @DatabaseName = N'[{0}]'
+                                                                SET @DatabaseName = N'{0}'
                                                                 DECLARE @SQL varchar(max)
                                                                 SELECT @SQL = COALESCE(@SQL,'') + 'Kill ' + Convert(varchar, SPId) + ';'
                                                                 FROM MASTER..SysProcesses
@@ -317,7 +317,7 @@ Namespace Daten
             On Error Resume Next
 
             ' Because of On Error Resume Next nothing here raises: the caller gets whatever names
-            ' were collected, possibly none.
+            ' were collected, none when the file could not be opened.
             If sPw = "" Then
                 cnt1.Open("Provider = Microsoft.Jet.OLEDB.4.0; Data Source =  " & strDbPath & ";",,, -1)
             Else
@@ -325,7 +325,7 @@ Namespace Daten
             End If
 
             tbl1 = cnt1.OpenSchema(ADODB.SchemaEnum.adSchemaTables)
-            Do While Not tbl1.EOF
+            Do While tbl1 IsNot Nothing AndAlso Not tbl1.EOF
                 sTmp = UCase(tbl1.Fields("TABLE_TYPE").Value)
                 ' Only plain tables; system tables, views and linked tables report other
                 ' TABLE_TYPE values.
@@ -456,7 +456,7 @@ Namespace Daten
 
                     s = Decrypt(myfile.ReadToEnd)
 
-                    If file.ToLower.Contains("a_ProcessPlusFilter".ToLower) Then
+                    If file.ToLower.Contains("a_ProcessPlusFilter".ToLower) AndAlso Debugger.IsAttached Then
                         Stop
                     End If
                     If Left(s.ToLower, 6) = "select" Then
@@ -578,11 +578,9 @@ Namespace Daten
                     sSelect = RemoveOrderBy(sSelect)
                     sSelect = AddDistinct(sSelect)
                 End If
-                ' The pattern is not escaped, so " *" means any number of spaces: this turns
-                ' DELETE FROM in any case into TRUNCATE TABLE. The Access form DELETE * FROM, with
-                ' a literal asterisk, is caught by the plain, case-sensitive Replace on the next
-                ' line.
-                sSelect = Text.RegularExpressions.Regex.Replace(sSelect, "DELETE * FROM", "TRUNCATE TABLE", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+                ' The Access form DELETE * FROM, with a literal asterisk and in any case, becomes
+                ' TRUNCATE TABLE; a DELETE FROM, with or without WHERE, stays a delete.
+                sSelect = Text.RegularExpressions.Regex.Replace(sSelect, Text.RegularExpressions.Regex.Escape("DELETE * FROM"), "TRUNCATE TABLE", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
                 sSelect = Replace(sSelect, "DELETE * FROM", "TRUNCATE TABLE")
                 sSelect = Text.RegularExpressions.Regex.Replace(sSelect, Text.RegularExpressions.Regex.Escape("[Forms]![Hauptmenü]![Profilart]"), G_Profilart, System.Text.RegularExpressions.RegexOptions.IgnoreCase)
                 sSelect = Text.RegularExpressions.Regex.Replace(sSelect, Text.RegularExpressions.Regex.Escape("[forms]![KURSReports]![Volltextsuche]"), String.Format("'{0}'", volltextsuche), System.Text.RegularExpressions.RegexOptions.IgnoreCase)
@@ -999,9 +997,9 @@ Namespace Daten
         Public Overridable Function InsertTopIntoInsert(ByVal ssql As String) As String
             If Left(ssql.ToLower, 6) = "insert" Then
                 If Not ssql.ToLower.Contains("select top ") Then
-                    ' Replaces every "select", nested ones too; nothing changes if a "select top "
-                    ' is already present.
-                    Return Text.RegularExpressions.Regex.Replace(ssql, "select", "select top 100000000000", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+                    ' Replaces every "select", nested ones too, after a DISTINCT that follows it;
+                    ' nothing changes if a "select top " is already present.
+                    Return Text.RegularExpressions.Regex.Replace(ssql, "select( distinct)?", "select$1 top 100000000000", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
 
                 End If
             End If

@@ -91,7 +91,8 @@ Public Class SQL
 
         sSelect = Regex.Replace(sSelect, Regex.Escape("Insert into ["), "insert into [" & lSchema & "].[", RegexOptions.IgnoreCase)
 
-        sSelect = Regex.Replace(sSelect, Regex.Escape("Insert into "), "insert into [" & lSchema & "].", RegexOptions.IgnoreCase)
+        ' A bracketed name got its schema on the line before.
+        sSelect = Regex.Replace(sSelect, Regex.Escape("Insert into ") & "(?!\[)", "insert into [" & lSchema & "].", RegexOptions.IgnoreCase)
 
         sSelect = Regex.Replace(sSelect, "Create View ", "Create View [" & lSchema & "].", RegexOptions.IgnoreCase)
         sSelect = Regex.Replace(sSelect, "drop View if exists ", "drop View if exists [" & lSchema & "].", RegexOptions.IgnoreCase)
@@ -120,7 +121,7 @@ Public Class SQL
             sSelect = Regex.Replace(sSelect, "truncate table ", "Truncate Table [" & lSchema & "].", RegexOptions.IgnoreCase)
         End If
 
-        sSelect = Regex.Replace(sSelect, "DELETE * FROM", "TRUNCATE TABLE", RegexOptions.IgnoreCase)
+        sSelect = Regex.Replace(sSelect, Regex.Escape("DELETE * FROM"), "TRUNCATE TABLE", RegexOptions.IgnoreCase)
         'Update VonBis
         sSelect = Replace(sSelect, "UPDATE [VonBis]", "UPDATE [" & lSchema & "].[VonBis]")
         'Delete Table
@@ -221,7 +222,7 @@ Public Class SQL
             sSelect = Regex.Replace(sSelect, "#[0-9]{1,2}\/[0-9]{1,2}\/[0-9]{2,4}#", AddressOf WordScrambler)
 
 
-            sSelect = Regex.Replace(sSelect, Regex.Escape("bis)=0"), "bis)=null", RegexOptions.IgnoreCase)
+            sSelect = Regex.Replace(sSelect, Regex.Escape("bis)=0"), "bis) is null", RegexOptions.IgnoreCase)
             sSelect = Regex.Replace(sSelect, Regex.Escape("[kurs_krs_brec_zuo_t_1.bre"), "[kurs_krs_brec_zuo_t_1].[bre", RegexOptions.IgnoreCase)
             ' These conversions must come after the & to + rewrite. Otherwise SQL Server would try
             ' to turn the text into a date instead of appending the date to it.
@@ -302,8 +303,8 @@ Public Class SQL
                     i += 1
                 Loop
                 ' i ends on the character before the name, so Left(sselect, i) keeps "from " and
-                ' the schema goes right before the name.
-                If IsCharacter(Mid(sselect, i, 1)) Then
+                ' the schema goes right before the name or its opening bracket.
+                If IsCharacter(Mid(sselect, i, 1)) Or Mid(sselect, i, 1) = "[" Then
                     i -= 1
                 End If
                 Regex.Replace(Left(sselect, iStart), "from ", "~dingdong~ ", RegexOptions.IgnoreCase)
@@ -338,7 +339,7 @@ Public Class SQL
                 Do While Mid(sselect, i, 1) = "("
                     i += 1
                 Loop
-                If IsCharacter(Mid(sselect, i, 1)) Then
+                If IsCharacter(Mid(sselect, i, 1)) Or Mid(sselect, i, 1) = "[" Then
                     i -= 1
                 End If
                 If UCase(Mid(sselect, i + 1, 6)) = "SELECT" Then
@@ -647,7 +648,7 @@ Or ex.Message.Contains("is invalid in the select list because") Or ex.Message.Co
                         createOneMore = True
                     End If
                     Dim di As DateTime = Now
-                    If DateDiff(DateInterval.Second, dnowincmd, di) > 4 Then
+                    If DateDiff(DateInterval.Second, dnowincmd, di) > 4 AndAlso Debugger.IsAttached Then
                         Stop
                     End If
 

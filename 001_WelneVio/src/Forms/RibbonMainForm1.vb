@@ -64,9 +64,13 @@ Public Class RibbonMainForm1
                 End If
 
                 ' Escape sets this flag in KeyDown. It is checked only once, before waiting, and
-                ' Close releases only the handle to the 32-bit process.
+                ' Close releases only the handle to the 32-bit process. The flag is reset for the
+                ' next import, the wait window closed and the unpacked pool deleted.
                 If G_RE.m_HelpClass.m_CancelAction Then
                     If Not IsNothing(myProc) Then myProc.Close()
+                    G_RE.m_HelpClass.m_CancelAction = False
+                    G_RE.CloseSplashScreen()
+                    MyKill(TargetDb)
                     Exit Sub
                 End If
                 

@@ -91,7 +91,8 @@ Module Doku
                 tp = 110
             Else
                 tp = 120
-                nt = IIf(IsNothing(drTXT1("KRS_TEXT")), "", drTXT1("KRS_TEXT"))
+                ' Further rows of the group continue its text.
+                nt &= IIf(IsDBNull(drTXT1("KRS_TEXT")), "", drTXT1("KRS_TEXT"))
                 tp = 130
             End If
             tp = 140

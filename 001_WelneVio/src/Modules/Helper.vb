@@ -101,7 +101,7 @@ NeuText:
 
                 Else
                     'Liste aller msv
-                    If lbox.SelectedRowsCount = 0 Then
+                    If lbox.SelectedRowsCount = 0 And Not mustbeselected Then
                         Dim lwtips As DataTable = CType(lbox.DataSource, Object).totable
                         Dim dv As DataView = New DataView(lwtips)
                         Dim v2 As DataTable
@@ -234,7 +234,7 @@ cp:
         Dim head As HtmlElement = doc.CreateElement("TH")
         Try
             head.InnerHtml = shtml
-            Return doc.Body.InnerText
+            Return head.InnerText
         Catch
             Return ""
         End Try
@@ -310,13 +310,13 @@ cp:
     Public Function GetLetzterOSPKursImport() As String
         Dim dataTable1 As New System.Data.DataTable
         Dim LetzterImport As String
-        dataTable1.Load(GBasisData.ExecuteQueryReader("select top 1 import as letzterwertvonimpdate, importdatumvon, importdatumbis from s_kurs_imports  order by import;", "", ""))
+        dataTable1.Load(GBasisData.ExecuteQueryReader("select top 1 import as letzterwertvonimpdate, importdatumvon, importdatumbis from s_kurs_imports  order by import desc;", "", ""))
         If dataTable1.Rows.Count > 0 Then
 
             For Each r As DataRow In dataTable1.Rows
-                G_Von = CDate(IIf(IsNothing(r("importDatumVon")), "1.1.1900", r("importDatumVon")))
-                G_Bis = CDate(IIf(IsNothing(r("importDatumBis")), DateSerial(Year(CDate(r("LetzterWertvonImpDate"))), Month(CDate(r("LetzterWertvonImpDate"))), DateAndTime.Day(CDate(r("LetzterWertvonImpDate")))).AddDays(-1), r("importDatumBis")))
-                LetzterImport = CStr(IIf(IsNothing(r("LetzterWertvonImpDate")), "---", r("LetzterWertvonImpDate")))
+                G_Von = CDate(IIf(IsDBNull(r("importDatumVon")), "1.1.1900", r("importDatumVon")))
+                G_Bis = CDate(IIf(IsDBNull(r("importDatumBis")), DateSerial(Year(CDate(r("LetzterWertvonImpDate"))), Month(CDate(r("LetzterWertvonImpDate"))), DateAndTime.Day(CDate(r("LetzterWertvonImpDate")))).AddDays(-1), r("importDatumBis")))
+                LetzterImport = CStr(IIf(IsDBNull(r("LetzterWertvonImpDate")), "---", r("LetzterWertvonImpDate")))
                 Exit For
             Next
         Else

@@ -44,8 +44,8 @@ Module InitializeApplication
                     Dim pId As System.Diagnostics.Process = Nothing
 
                     ' The x86 path that mirrors the x64 folder is tried first, then
-                    ' MIDETRA-Miner32.exe beside this exe. If neither exists nothing is imported, yet
-                    ' the new hash is still stored below.
+                    ' MIDETRA-Miner32.exe beside this exe. If neither exists, or its import fails,
+                    ' the old hash stays and the check fails, as after a failed import here.
                     If CyveDex.SWBLIOFuncs.FileExists(System.Windows.Forms.Application.ExecutablePath.Replace("x64", "x86")) Then
                         pId = System.Diagnostics.Process.Start(System.Windows.Forms.Application.ExecutablePath.Replace("x64", "x86"), """" & strDBPathType & """" & " " & """" & DoThat("hWiu65x!5uZu)6$_8") & """")
                     ElseIf CyveDex.SWBLIOFuncs.FileExists(System.Windows.Forms.Application.ExecutablePath.Replace("MIDETRA-Miner.exe", "MIDETRA-Miner32.exe")) Then
@@ -59,6 +59,7 @@ Module InitializeApplication
                             G_RE.ShowSplashScreen("Prüfung", "Daten werden auf Aktualität geprüft", False)
                         Loop
                     End If
+                    If pId Is Nothing OrElse pId.ExitCode <> 0 Then Exit Function
 
                 Else
                     GBasisData.ImportDatenAccesToDb(strDBPathType, DoThat("hWiu65x!5uZu)6$_8"))
@@ -131,6 +132,7 @@ ErrorLabel:
                             G_RE.ShowSplashScreen("Prüfung", "Daten werden auf Aktualität geprüft", False)
                         Loop
                     End If
+                    If pId Is Nothing OrElse pId.ExitCode <> 0 Then Exit Function
 
                 Else
                     GBasisData.ImportDatenAccesToDb(strDBPathType, DoThat("hWiu65x!5uZu)6$_8"))
@@ -200,6 +202,7 @@ ErrorLabel:
                             G_RE.ShowSplashScreen("Prüfung", "Daten werden auf Aktualität geprüft", False)
                         Loop
                     End If
+                    If pId Is Nothing OrElse pId.ExitCode <> 0 Then Exit Function
 
                 Else
                     GBasisData.ImportDatenAccesToDb(strDBPathType, DoThat("hWiu65x!5uZu)6$_8"))

@@ -47,9 +47,8 @@ Public Module ModAlias
                     Dim strUser As String = Convert.ToString(drow.Item("USER_ID"))
 
                     If userList.ContainsKey(strMaId) Then
-                        ' InStr tests for a substring, so an ID contained in one already listed is
-                        ' skipped, e.g. "AB" after "ABC".
-                        If InStr(userList(strMaId).MVal2, Trim(strUser)) <= 0 Then
+                        ' An ID already in the list is skipped; "AB" after "ABC" is added.
+                        If Not Split(userList(strMaId).MVal2, ", ").Contains(Trim(strUser)) Then
                             userList(strMaId).MVal2 = userList(strMaId).MVal2 & ", " & Trim(strUser)
                         End If
                     Else
