@@ -114,9 +114,9 @@ Module Export
                     value = value.Replace(Chr(10), " ")
                     value = value.Replace(Chr(14), " ")
 
-                    ' Quotes are escaped as !" before the check below, so any value that had a
-                    ' quote ends up quoted.
-                    value = value.Replace("""", "!""")
+                    ' Quotes are doubled before the check below, so any value that had a quote
+                    ' ends up quoted.
+                    value = value.Replace("""", """""")
 
                     If value.Contains(CyveDex.BRATELIOGlobals.G_CSVSeparator) Or value.Contains("""") Then
                         csv.Append("""" + value + """" + CyveDex.BRATELIOGlobals.G_CSVSeparator)

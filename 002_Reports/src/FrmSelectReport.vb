@@ -104,7 +104,7 @@ Public Class FrmSelectReport
                 If Not IsNothing(_report.Filters) Then
                     m_ReportEngine.OpenConnection()
                     Dim frmFilter As FrmFilter = FrmFilter.GetOpendForm(m_ReportEngine, _report)
-                    frmFilter.AllDataToTable()
+                    If Not frmFilter.IsDisposed Then frmFilter.AllDataToTable()
                     m_ReportEngine.CloseConnection()
                 End If
             End If
@@ -261,9 +261,9 @@ Public Class FrmSelectReport
         End If
 
         Try
-            ' This path always uses the default "Report<id>.cfg" name, not the file from
-            ' m_Filenames.
-            Dim report As New Report(atodname, atode, IO.Path.Combine(m_ReportEngine.m_CfgReportPath, "Report" & CStr(atode) & ".cfg"), m_ReportEngine, False)
+            ' The report file comes from the fifth menu field when one was given, as for the
+            ' unfiltered report.
+            Dim report As New Report(atodname, atode, IO.Path.Combine(m_ReportEngine.m_CfgReportPath, If(m_Filenames.ContainsKey(atode), m_Filenames(atode), "Report" & CStr(atode) & ".cfg")), m_ReportEngine, False)
             m_ReportEngine.AddStandardFilters(report)
             Dim errMsg As String = ""
             If Not m_ReportEngine.CheckSQLValidty(report.SSelect, errMsg) Then
@@ -273,8 +273,8 @@ Public Class FrmSelectReport
             m_ReportEngine.OpenConnection()
             Dim frmFilter As FrmFilter = FrmFilter.GetOpendForm(m_ReportEngine, report)
             ' The filter window is shown modeless, so the connection is closed as soon as it is
-            ' displayed.
-            frmFilter.Show()
+            ' displayed. A window cancelled while it was built is already closed.
+            If Not frmFilter.IsDisposed Then frmFilter.Show()
             m_ReportEngine.CloseConnection()
             SaveExpandedNodes()
         Catch ex As Exception
@@ -305,15 +305,15 @@ Public Class FrmSelectReport
         Dim abFilterDefiniert As Boolean
 
         Integer.TryParse(CStr(Me.TreeListReports.Selection(0).GetValue(0)), atode)
-        ' Group rows hide both buttons. A report row shows the filter button only when its default
-        ' cfg file has values in the "Filter" section.
+        ' Group rows hide both buttons. A report row shows the filter button only when its cfg file
+        ' has values in the "Filter" section.
         If atode = 0 Then
             BtnFilter.Visible = False
             BtnUngefiltertenReportAnzeigen.Visible = False
         Else
             Dim cfgr As New SWBLCCfgReader(System.Text.Encoding.UTF8)
             m_ReportEngine.GetCFGVars(cfgr)
-            cfgr.GetCFG(Path.Combine(m_ReportEngine.m_CfgReportPath, "Report" & CStr(atode) & ".cfg"))
+            cfgr.GetCFG(Path.Combine(m_ReportEngine.m_CfgReportPath, If(m_Filenames.ContainsKey(atode), m_Filenames(atode), "Report" & CStr(atode) & ".cfg")))
             cfgr.GetSection("Filter")
             abFilterDefiniert = cfgr.HasSectionValues()
             BtnFilter.Visible = abFilterDefiniert

@@ -10,7 +10,7 @@ Public Class ExportTests
         t.Columns.Add("Name")
         t.Columns.Add("Umsatz", GetType(Double))
         t.Columns.Add("Intern")
-        t.Rows.Add(1, "Alpha", 1250.5, "x")
+        t.Rows.Add(1, "Alpha ""Nord""", 1250.5, "x")
         t.Rows.Add(2, "Beta", 980.0, "y")
         Dim grid As New GridControl With {.DataSource = t}
         Dim view = CType(grid.MainView, GridView)
@@ -28,7 +28,7 @@ Public Class ExportTests
         Reports.Export.ExportToExcel(ShownGrid(), file, False)
         Dim lines = IO.File.ReadAllLines(file)
         Assert.Equal("""Kunde"";""Nr"";""Umsatz"";", lines(0).TrimStart(ChrW(&HFEFF)))
-        Assert.Equal("Alpha;1;1.250,50;", lines(1))
+        Assert.Equal("""Alpha """"Nord"""""";1;1.250,50;", lines(1))
     End Sub
 
     <Theory>

@@ -181,7 +181,7 @@ Public Class CFilter
 
         ' View lines are appended and blank lines skipped. The list is kept between calls, so a
         ' second Init adds to it. Line indexes start at 1.
-        If cfg.GetSection("View") Then
+        If cfg.GetSection(presec + "View") Then
             If IsNothing(Me.View) Then
                 Me.View = New List(Of String)
             End If

@@ -84,6 +84,7 @@ Public Class FrmFilter
         For Each f1 In _mReport.Filters
             If re.m_HelpClass.m_CancelAction Then
                 Me.Close()
+                Return
             End If
             If f1.Visible Then
                 ' Filters are stacked top-down in columns. A filter joins the current column only
@@ -100,7 +101,8 @@ Public Class FrmFilter
                     End If
                 Else
                     If nextControlX + rowMaxWidth + f1.Width + C_SpaceBetweenFilterX >= C_MaxFormWidthAfterControlAdd Then
-                        nextControlY += rowMaxHeight + C_SpaceBetweenFilterY
+                        ' The new band starts below the tallest column so far.
+                        nextControlY = maxHeight + C_SpaceBetweenFilterY
                         nextControlX = 0 + C_FormBorderWidth
                         rowMaxWidth = f1.Width + C_SpaceBetweenFilterX
                         rowMaxHeight = 0
@@ -496,9 +498,10 @@ Public Class FrmFilter
                     Dim fs As New System.IO.StreamReader(SWBLIOFuncs.GetFileNameAndPath(fName) + "." & If(Not lokalname = "", lokalname + ".", "") & "selected.txt")
                     If Not fs.EndOfStream Then
                         Dim nextLine As String = fs.ReadLine()
-                        ' A line that does not parse as a date leaves the picker unchanged.
+                        ' A line that does not parse as a date leaves the picker unchanged. The
+                        ' date was saved in UTC.
                         If IsDate(nextLine) Then
-                            dtp.Value = nextLine
+                            dtp.Value = CDate(nextLine).ToLocalTime()
                         End If
                     End If
                     fs.Close()
@@ -572,8 +575,9 @@ Public Class FrmFilter
             End If
 
             If (InStr(view, ".") <> 0) Then
-                view = view.Split("."c)(1).Replace(",", "").Replace(")", "").Replace("(", "")
+                view = view.Split("."c)(1)
             End If
+            view = view.Replace(",", "").Replace(")", "").Replace("(", "")
 
             Dim gridView As DevExpress.XtraGrid.Views.Grid.GridView = gridCont.MainView
             gridView.ClearSelection()
@@ -583,8 +587,8 @@ Public Class FrmFilter
 
     Private Function SelectEntry(gridview As DevExpress.XtraGrid.Views.Grid.GridView, col As String, v As String) As Integer
         Dim index As Integer
-        ' Only Int32, String and DateTime columns are searched, and the text is converted to the
-        ' column type first. LocateByValue returns a negative handle when no row matches.
+        ' The text is converted to the column type first. LocateByValue returns a negative handle
+        ' when no row matches.
         Select Case gridview.Columns(col).ColumnType.Name
             Case "Int32"
                 index = gridview.LocateByValue(col.Replace("col", ""), CInt(v))
@@ -592,6 +596,8 @@ Public Class FrmFilter
                 index = gridview.LocateByValue(col.Replace("col", ""), CStr(v))
             Case "DateTime"
                 index = gridview.LocateByValue(col.Replace("col", ""), CDate(v))
+            Case Else
+                index = gridview.LocateByValue(col.Replace("col", ""), Convert.ChangeType(v, gridview.Columns(col).ColumnType))
         End Select
         Return index
     End Function

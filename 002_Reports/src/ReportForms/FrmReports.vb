@@ -127,13 +127,6 @@ Public Class FrmReports
                 Return
             End If
 
-            If IsNothing(_mReport.PrePreFunctions) = False Then
-                m_ReportEngine.UpdateSplashScreen(SWBLFMT0("ReportEngine_23", "Libs"), True)
-                If _mReport.PrePreFunctions.Count > 0 Then
-                    m_ReportEngine.ExecutePreFunctions(_mReport.PrePreFunctions)
-                End If
-            End If
-
             If m_ReportEngine.m_HelpClass.m_CancelAction Then
                 Me.Close()
                 m_ReportEngine.CloseSplashScreen()
@@ -566,8 +559,11 @@ Public Class FrmReports
             If (m_ReportEngine.m_ReportParameter.OnlyViewItems = True AndAlso _mReport.m_ReportParameter.OnlyViewItems Is Nothing) OrElse _mReport.m_ReportParameter.OnlyViewItems = True Then
                 ' Hides every column placed after the listed ones. Example: 3 View items and 5
                 ' columns hides those at visible index 3 and 4. Columns already hidden have index
-                ' -1 and are unaffected.
-                If viewItems <= GridView1.Columns.Count - 1 Then
+                ' -1 and are unaffected. Without sorting the listed columns keep their places, so
+                ' the columns not listed are hidden by name.
+                If viewItems = 0 Then
+                    HideNonViewColumns()
+                ElseIf viewItems <= GridView1.Columns.Count - 1 Then
                     For Each col As GridColumn In GridView1.Columns
                         If col.VisibleIndex >= viewItems Then
                             col.Visible = False
