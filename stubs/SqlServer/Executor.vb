@@ -294,7 +294,7 @@ Friend Class Executor
         w.WriteUShort(cols.Count)
         For Each c In cols
             w.WriteInt(0)
-            Dim flags = 1 Or If(c.BaseTable IsNot Nothing, &H8, 0) Or If(c.Identity, &H10, 0) Or If(c.IsKey AndAlso m_BrowseKeys, &H4000, 0)
+            Dim flags = If(c.Nullable, 1, 0) Or If(c.BaseTable IsNot Nothing, &H8, 0) Or If(c.Identity, &H10, 0) Or If(c.IsKey AndAlso m_BrowseKeys, &H4000, 0)
             w.WriteUShort(flags)
             c.Type.WriteTypeInfo(w)
             w.WriteBVarChar(c.Name)
@@ -632,7 +632,8 @@ Friend Class ResultColumn
         If baseTable <> "" AndAlso baseTable.Contains(".") Then
             c.BaseTable = baseTable
             c.BaseColumn = If(IsDBNull(info("BaseColumnName")), name, CStr(info("BaseColumnName")))
-            c.Nullable = IsDBNull(info("AllowDBNull")) OrElse CBool(info("AllowDBNull"))
+            ' an outer join brings NULL into a NOT NULL column
+            c.Nullable = IsDBNull(info("AllowDBNull")) OrElse CBool(info("AllowDBNull")) OrElse rows.Exists(Function(r) IsDBNull(r(i)))
             c.IsKey = Not IsDBNull(info("IsKey")) AndAlso CBool(info("IsKey"))
             c.Identity = info.Table.Columns.Contains("IsAutoIncrement") AndAlso Not IsDBNull(info("IsAutoIncrement")) AndAlso CBool(info("IsAutoIncrement"))
         End If
@@ -641,6 +642,7 @@ Friend Class ResultColumn
             c.Type = SqlType.FromDeclared(If(String.IsNullOrEmpty(full), decl, full))
         End If
         If c.Type Is Nothing Then c.Type = FromValues(rows, i)
+        c.Type.NotNull = Not c.Nullable
         Return c
     End Function
 

@@ -9,6 +9,7 @@ Friend Class SqlType
     Public Precision As Byte
     Public Scale As Byte
     Public Collation As Byte() = Nothing
+    Public NotNull As Boolean     ' a NOT NULL column: sent in the fixed-length form where the type has one
 
     Public Shared ReadOnly DefaultCollation As Byte() = {&H9, &H4, &HD0, &H0, &H34}
 
@@ -20,6 +21,21 @@ Friend Class SqlType
     Public ReadOnly Property IsPlp As Boolean
         Get
             Return Length = -1 AndAlso (Code = NVARCHAR OrElse Code = BIGVARCHR OrElse Code = BIGVARBIN)
+        End Get
+    End Property
+
+    ''' <summary>The fixed-length type code SQL Server sends for a NOT NULL column; 0 for a nullable column or a type without one.</summary>
+    Private ReadOnly Property FixedCode As Byte
+        Get
+            If Not NotNull Then Return 0
+            Select Case Code
+                Case INTN : Return If(Length = 1, &H30, If(Length = 2, &H34, If(Length = 4, &H38, &H7F)))
+                Case BITN : Return &H32
+                Case FLTN : Return If(Length = 4, &H3B, &H3E)
+                Case MONEYN : Return If(Length = 4, &H7A, &H3C)
+                Case DATETIMN : Return &H3D
+            End Select
+            Return 0
         End Get
     End Property
 
@@ -104,6 +120,10 @@ Friend Class SqlType
     ' ---------------------------------------------------------------- writing
 
     Public Sub WriteTypeInfo(w As TdsWriter)
+        If FixedCode <> 0 Then
+            w.WriteByte(FixedCode)
+            Return
+        End If
         w.WriteByte(Code)
         Select Case Code
             Case INTN, BITN, FLTN, MONEYN, DATETIMN, GUIDTYPE
@@ -121,6 +141,11 @@ Friend Class SqlType
         End Select
     End Sub
 
+    ''' <summary>A value's length byte, which the fixed-length forms leave out.</summary>
+    Private Sub WriteLength(w As TdsWriter, n As Integer)
+        If FixedCode = 0 Then w.WriteByte(CByte(n))
+    End Sub
+
     ''' <summary>Writes a value (as SQLite returns it) in this type's wire form.</summary>
     Public Sub WriteValue(w As TdsWriter, v As Object)
         Dim isNull = v Is Nothing OrElse IsDBNull(v)
@@ -134,7 +159,7 @@ Friend Class SqlType
         Select Case Code
             Case INTN
                 Dim l = Convert.ToInt64(NumberOf(v))
-                w.WriteByte(CByte(Length))
+                WriteLength(w, Length)
                 Select Case Length
                     Case 1 : w.WriteByte(CByte(l And &HFF))
                     Case 2 : w.WriteUShort(CInt(l And &HFFFF))
@@ -142,24 +167,24 @@ Friend Class SqlType
                     Case Else : w.WriteLong(l)
                 End Select
             Case BITN
-                w.WriteByte(1)
+                WriteLength(w, 1)
                 w.WriteByte(If(Convert.ToDouble(NumberOf(v)) <> 0, CByte(1), CByte(0)))
             Case FLTN
                 Dim d = Convert.ToDouble(NumberOf(v), CultureInfo.InvariantCulture)
                 If Length = 4 Then
-                    w.WriteByte(4)
+                    WriteLength(w, 4)
                     w.WriteBytes(BitConverter.GetBytes(CSng(d)))
                 Else
-                    w.WriteByte(8)
+                    WriteLength(w, 8)
                     w.WriteBytes(BitConverter.GetBytes(d))
                 End If
             Case MONEYN
                 Dim m = CLng(Math.Round(Convert.ToDecimal(NumberOf(v), CultureInfo.InvariantCulture) * 10000D))
                 If Length = 4 Then
-                    w.WriteByte(4)
+                    WriteLength(w, 4)
                     w.WriteInt(CInt(m))
                 Else
-                    w.WriteByte(8)
+                    WriteLength(w, 8)
                     w.WriteInt(CInt(m >> 32))
                     w.WriteInt(CInt(m And &HFFFFFFFFL))
                 End If
@@ -178,7 +203,7 @@ Friend Class SqlType
                 Dim d = DateOf(v)
                 Dim days = CInt((d.Date - New Date(1900, 1, 1)).TotalDays)
                 Dim ticks = CInt(Math.Round(d.TimeOfDay.TotalMilliseconds * 0.3))
-                w.WriteByte(8)
+                WriteLength(w, 8)
                 w.WriteInt(days)
                 w.WriteInt(ticks)
             Case DATEN

@@ -20,6 +20,7 @@ Public Class RewriteTests
         Assert.Equal("DELETE FROM T_MA_USER WHERE MA_ID = '1'", m_Local.ParseSelect("DELETE FROM T_MA_USER WHERE MA_ID = '1'"))
         Assert.Equal("TRUNCATE TABLE [IKSM-r].T_MA_USER", m_Sql.ParseSelect("DELETE * FROM T_MA_USER"))
         Assert.Equal("insert into [IKSM-r].[T_X] (a) select DISTINCT top 100000000000 a FROM [IKSM-r].[T_Y] WHERE (T_Y.bis) is null", m_Sql.ParseSelect("INSERT INTO [T_X] (a) SELECT DISTINCT a FROM [T_Y] WHERE (T_Y.bis)=0"))
+        Assert.Equal("SELECT a FROM T_Y WHERE (T_Y.bis) is null", m_Local.ParseSelect("SELECT a FROM T_Y WHERE (T_Y.bis)=0"))
         Assert.Equal("TRUNCATE TABLE [IKSM-r].T_ProcessPlus", m_Sql.ParseSelect("TRUNCATE TABLE [dbo].T_ProcessPlus"))
         Assert.Equal("select * FROM [S].T where x in (select y FROM [S].V)", m_Sql.InsertSchemaAfterFrom("select * from T where x in (select y from V)", "S"))
         Assert.Equal("select * from T left JOIN [S].U on 1=1 join (SELECT 1) z", m_Sql.InsertSchemaAfterJoin("select * from T left join U on 1=1 join (SELECT 1) z", "S"))

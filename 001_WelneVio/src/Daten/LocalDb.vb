@@ -636,7 +636,7 @@ Namespace Daten
 
                 ' Access date literals, month first: #3/7/2021# becomes '2021-03-07 00:00:00'.
                 sSelect = System.Text.RegularExpressions.Regex.Replace(sSelect, "#[0-9]{1,2}\/[0-9]{1,2}\/[0-9]{2,4}#", myEvaluator)
-                sSelect = Text.RegularExpressions.Regex.Replace(sSelect, Text.RegularExpressions.Regex.Escape("bis)=0"), "bis)=null", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+                sSelect = Text.RegularExpressions.Regex.Replace(sSelect, Text.RegularExpressions.Regex.Escape("bis)=0"), "bis) is null", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
                 sSelect = Text.RegularExpressions.Regex.Replace(sSelect, Text.RegularExpressions.Regex.Escape("[kurs_krs_brec_zuo_t_1.bre"), "[kurs_krs_brec_zuo_t_1].[bre", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
                 ' Date columns joined to text with + are converted to varchar first; otherwise SQL
                 ' Server tries to convert the text to a date.

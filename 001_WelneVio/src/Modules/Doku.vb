@@ -27,7 +27,11 @@ Module Doku
         Dim cmd1 As SqlDataReader = GBasisData.ExecuteQueryReader("SELECT * FROM KURS_KRS_OBJ_TEXT_T WHERE KRS_OBJ_ART = 'BREC-INFO   ' OR KRS_OBJ_ART = 'BREC-INFO-RZ' ORDER BY KRS_OBJ_ART, KRS_OBJ_EIGT, KRS_OBJ_KEY, VON, BIS, RANG", "", "", False, True, True)
         dt1.Load(cmd1)
 
-        ' An empty last row differs from every group, so the loop also stores the last group.
+        ' An empty last row differs from every group, so the loop also stores the last group. Load
+        ' takes NOT NULL from the table's columns, so they first must allow that row.
+        For Each dc As DataColumn In dt1.Columns
+            dc.AllowDBNull = True
+        Next
         dt1.Rows.Add()
         tp = 20
         Dim VON As String = ""
