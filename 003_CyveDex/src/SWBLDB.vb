@@ -7,23 +7,21 @@ Public Module SWBLDB
     ''' same on every machine.
     ''' </summary>
     Private Function MakeDBDate(ByVal d As Date) As String
-        Dim ret As String
-        ret = Format(d, "yyyy-MM-dd HH\:mm\:ss")
-        Return ret
+        Return Format(d, "yyyy-MM-dd HH\:mm\:ss")
     End Function
     ''' <summary>
     ''' Returns a date literal ready to splice into SQL text. The leading and trailing spaces let
-    ''' callers concatenate it without adding their own. Types other than 4 and 5 fall through to
-    ''' convert style 120, which expects the same yyyy-mm-dd hh:mi:ss layout that MakeDBDate
-    ''' produces.
+    ''' callers concatenate it without adding their own. Types other than Access and Oracle fall
+    ''' through to convert style 120, which expects the same yyyy-mm-dd hh:mi:ss layout that
+    ''' MakeDBDate produces.
     ''' </summary>
     Public Function GetDBDate(ByVal d As Date) As String
         Dim s As String
 
         Select Case BRATELIOGlobals.G_DBType
-            Case 4
+            Case GC_DBType_Access
                 s = " cdate('" & MakeDBDate(d) & "') "
-            Case 5
+            Case GC_DBType_Oracle
                 s = " timestamp '" & MakeDBDate(d) & "' "
             Case Else
                 s = " convert(datetime, '" & MakeDBDate(d) & "', 120)  "
@@ -208,13 +206,13 @@ Public Module SWBLDB
     ''' Any failure, including a Nothing table or a column lookup that returns Nothing, yields False
     ''' instead of an exception.
     ''' </summary>
-    Public Function FieldExits(ByRef dt As DataTable, ByVal fldname As String) As Boolean
+    Public Function FieldExists(ByRef dt As DataTable, ByVal fldname As String) As Boolean
 
         Try
             Dim f As String = dt.Columns(fldname).ColumnName
-            FieldExits = True
+            FieldExists = True
         Catch ex As Exception
-            FieldExits = False
+            FieldExists = False
         End Try
     End Function
 End Module

@@ -386,7 +386,7 @@ Public Class FrmReports
                         ' Err.Raise lands in the Catch below, so a missing address field ends the
                         ' whole run, not just this row.
                         Err.Raise(513, , SWBLFMT1("ReportEngine_62", _mReport.Name, "Libs"))
-                    ElseIf FieldExits(reportTable, _mReport.SchedulerSendToField) = False Then
+                    ElseIf FieldExists(reportTable, _mReport.SchedulerSendToField) = False Then
                         Err.Raise(513, , SWBLFMT2("ReportEngine_63", _mReport.SchedulerSendToField, _mReport.Name, "Libs"))
                     Else
                         Dim mailSubject As String = SQLTranslateVariables(_mReport.m_ReportParameter.LoopMailHeader, ExtDDTmp, True, False, curNow)
