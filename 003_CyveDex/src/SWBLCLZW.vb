@@ -51,11 +51,11 @@ Public Class SWBLCLZW
         Next i
         GetIndexOf = Value
     End Function
-    Private Function mrtLeft(ByVal InputString As String, ByVal length As Integer) As String
+    Private Function SafeLeft(ByVal InputString As String, ByVal length As Integer) As String
         If Len(InputString) >= length Then
-            mrtLeft = Left(InputString, length)
+            SafeLeft = Left(InputString, length)
         Else
-            mrtLeft = InputString
+            SafeLeft = InputString
         End If
     End Function
     Private Sub InitializeDictionary()
@@ -75,7 +75,7 @@ Public Class SWBLCLZW
     End Function
 
     ' Compress public method
-    Public Function Compress(ByVal UncompressedData As String, ByRef valam As Integer, ByRef arr() As Integer) As String
+    Public Function Compress(ByVal UncompressedData As String, ByRef codeCount As Integer, ByRef arr() As Integer) As String
         Dim DictionaryIndex As Integer
         Dim MergedEntry As String
         Dim CurrentLetter As String
@@ -85,10 +85,10 @@ Public Class SWBLCLZW
         CompressedData = ""
 
         InitializeDictionary()
-        valam = 0
+        codeCount = 0
         ' The output buffer grows in steps of 1024; after code 1025 its upper bound becomes 2048.
         ReDim arr(1024)
-        Dim kiilt As Integer = 1024
+        Dim codesBound As Integer = 1024
         Dim i As Integer = 0
         Current = ""
         For i = 1 To Len(UncompressedData)
@@ -104,11 +104,11 @@ Public Class SWBLCLZW
                 DictionaryIndex = GetIndexOf(Current)
                 CompressedData = CompressedData & IIf(CompressedData = "", "", ",") & DictionaryIndex
 
-                arr(valam) = DictionaryIndex
-                valam = valam + 1
-                If valam > kiilt Then
-                    kiilt = kiilt + 1024
-                    ReDim Preserve arr(kiilt)
+                arr(codeCount) = DictionaryIndex
+                codeCount = codeCount + 1
+                If codeCount > codesBound Then
+                    codesBound = codesBound + 1024
+                    ReDim Preserve arr(codesBound)
                 End If
 
                 Current = CurrentLetter
@@ -116,17 +116,17 @@ Public Class SWBLCLZW
         Next i
 
         CompressedData = CompressedData & IIf(CompressedData = "", "", ",") & GetIndexOf(Current)
-        arr(valam) = GetIndexOf(Current)
-        valam = valam + 1
+        arr(codeCount) = GetIndexOf(Current)
+        codeCount = codeCount + 1
         Compress = CompressedData
     End Function
     ''' <summary>
-    ''' Rebuilds the comma-separated form from the first valam codes, then decodes it.
+    ''' Rebuilds the comma-separated form from the first codeCount codes, then decodes it.
     ''' </summary>
-    Public Function DecompressArray(ByVal valam As Integer, ByVal arr() As Long) As String
+    Public Function DecompressArray(ByVal codeCount As Integer, ByVal arr() As Long) As String
         Dim CompressedData As String
         CompressedData = ""
-        For i As Integer = 0 To valam - 1
+        For i As Integer = 0 To codeCount - 1
             CompressedData = CompressedData & IIf(CompressedData = "", "", ",") & arr(i)
         Next
         DecompressArray = Decompress(CompressedData)
@@ -156,7 +156,7 @@ Public Class SWBLCLZW
                 ' first character, so it is rebuilt as the previous string plus that string's
                 ' first character.
                 If Not IsIndexExists(CurrentCharacter) And CurrentCharacter = length() + 1 Then
-                    Temp = GetValue(Previous) & mrtLeft(GetValue(Previous), 1)
+                    Temp = GetValue(Previous) & SafeLeft(GetValue(Previous), 1)
                 Else
                     MsgBox("Bad compressed.")
                 End If
@@ -164,7 +164,7 @@ Public Class SWBLCLZW
             UncompressedData = UncompressedData & Temp
             ' This mirrors the compressor's Add one step later, so both dictionaries grow in the
             ' same order.
-            Add(GetValue(Previous) & mrtLeft(Temp, 1))
+            Add(GetValue(Previous) & SafeLeft(Temp, 1))
             Previous = GetIndexOf(Temp)
         Next k
 
