@@ -4,7 +4,7 @@ Public Module BRATELIOConversions
     ''' of DateSerial(1900, 1, 1).
     ''' </summary>
     Public Function ConvGermanDate(ByVal d As String) As Date
-        On Error GoTo err_Renamed
+        On Error GoTo fehler
         Dim ret As Date
 
         ' Das ältestmögliche Datum der Domino-Welt!!
@@ -52,7 +52,7 @@ Public Module BRATELIOConversions
 ende:
         ConvGermanDate = ret
         Exit Function
-err_Renamed:
+fehler:
         Resume ende
 
     End Function
