@@ -632,10 +632,9 @@ Namespace Daten
                 ' Access IsNull(x) becomes "x is null", so the text must not hold the two-argument
                 ' T-SQL ISNULL.
                 sSelect = ReplaceIsNull(sSelect)
-                Dim myEvaluator As New System.Text.RegularExpressions.MatchEvaluator(AddressOf WordScrambler)
 
                 ' Access date literals, month first: #3/7/2021# becomes '2021-03-07 00:00:00'.
-                sSelect = System.Text.RegularExpressions.Regex.Replace(sSelect, "#[0-9]{1,2}\/[0-9]{1,2}\/[0-9]{2,4}#", myEvaluator)
+                sSelect = System.Text.RegularExpressions.Regex.Replace(sSelect, "#[0-9]{1,2}\/[0-9]{1,2}\/[0-9]{2,4}#", AddressOf AccessDateToSqlLiteral)
                 sSelect = Text.RegularExpressions.Regex.Replace(sSelect, Text.RegularExpressions.Regex.Escape("bis)=0"), "bis) is null", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
                 sSelect = Text.RegularExpressions.Regex.Replace(sSelect, Text.RegularExpressions.Regex.Escape("[kurs_krs_brec_zuo_t_1.bre"), "[kurs_krs_brec_zuo_t_1].[bre", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
                 ' Date columns joined to text with + are converted to varchar first; otherwise SQL
@@ -991,8 +990,8 @@ Namespace Daten
             Return I
         End Function
 
-        Public Overridable Function WordScrambler(ByVal match As System.Text.RegularExpressions.Match) As String
-            Return New String("'" & ConvertToEnglishDate(match.ToString.Replace("#", ""), False) & "'")
+        Public Overridable Function AccessDateToSqlLiteral(ByVal match As System.Text.RegularExpressions.Match) As String
+            Return "'" & ConvertToEnglishDate(match.ToString.Replace("#", ""), False) & "'"
         End Function
         Public Overridable Function InsertTopIntoInsert(ByVal ssql As String) As String
             If Left(ssql.ToLower, 6) = "insert" Then

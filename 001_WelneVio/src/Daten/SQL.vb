@@ -219,7 +219,7 @@ Public Class SQL
             sSelect = ReplaceTrimLTrimRTrim(sSelect)
 
             sSelect = ReplaceIsNull(sSelect)
-            sSelect = Regex.Replace(sSelect, "#[0-9]{1,2}\/[0-9]{1,2}\/[0-9]{2,4}#", AddressOf WordScrambler)
+            sSelect = Regex.Replace(sSelect, "#[0-9]{1,2}\/[0-9]{1,2}\/[0-9]{2,4}#", AddressOf AccessDateToSqlLiteral)
 
 
             sSelect = Regex.Replace(sSelect, Regex.Escape("bis)=0"), "bis) is null", RegexOptions.IgnoreCase)
