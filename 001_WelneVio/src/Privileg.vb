@@ -31,12 +31,12 @@ Public Class Privileg
     Public m_Eigenschaften As Dictionary(Of String, Eigenschaft)
     Public m_Erläuterungen As String = ""
     Public m_UrsprungText As String = ""        'aus welchem Ursprung kommt ein Unterschied
-    Private Sub Class_Initialize_Renamed()
+    Private Sub InitializeCollections()
         m_Feindefintionssatz = New Dictionary(Of String, FeindefinitionsSatz)
         m_Eigenschaften = New Dictionary(Of String, Eigenschaft)
     End Sub
     Public Sub New()
-        Class_Initialize_Renamed()
+        InitializeCollections()
     End Sub
     ''' <summary>
     ''' Fills the name, flags, special-privilege marker and explanation text from one privilege row.
@@ -71,7 +71,7 @@ Public Class Privileg
         'pg = Privilegiengruppe
         Dim fds As New FeindefinitionsSatz
         Dim oeTab As New DataTable
-        Dim eins As Integer, addIt As Boolean
+        Dim ausOeMaske As Integer, addIt As Boolean
 
         If pg Then
             m_KRS_ZUO_OBJEKT_ID = IIf(IsDBNull(rs("KRS_ZUO_OBJEKT_ID")), "", rs("KRS_ZUO_OBJEKT_ID"))
@@ -128,17 +128,17 @@ Public Class Privileg
 
         ' "J" in any case counts as active. Any other value, including empty or null, counts as
         ' inactive.
-        fds.m_FD1_Aktiv = IIf(UCase$(Convert.ToString(rs("EIGS_FDEF_KZ_1"))) = "J", True, False)
-        fds.m_FD2_Aktiv = IIf(UCase$(Convert.ToString(rs("EIGS_FDEF_KZ_2"))) = "J", True, False)
-        fds.m_FD3_Aktiv = IIf(UCase$(Convert.ToString(rs("EIGS_FDEF_KZ_3"))) = "J", True, False)
+        fds.m_FD1_Aktiv = UCase$(Convert.ToString(rs("EIGS_FDEF_KZ_1"))) = "J"
+        fds.m_FD2_Aktiv = UCase$(Convert.ToString(rs("EIGS_FDEF_KZ_2"))) = "J"
+        fds.m_FD3_Aktiv = UCase$(Convert.ToString(rs("EIGS_FDEF_KZ_3"))) = "J"
         ' Bit mask of definitions whose value comes from the organisational unit: FD1 adds 1, FD2
-        ' adds 2, FD3 adds 4. If FD1 and FD3 both read "AUS OE", eins is 5.
-        eins = 0
-        If fds.m_FD1_Aktiv Then eins += IIf(AddFDef(rs, fds.m_FD1, "1") > 0, 1, 0)
-        If fds.m_FD2_Aktiv Then eins += IIf(AddFDef(rs, fds.m_FD2, "2") > 0, 2, 0)
-        If fds.m_FD3_Aktiv Then eins += IIf(AddFDef(rs, fds.m_FD3, "3") > 0, 4, 0)
-        addIt = True            'Dumm, bei eins = 0 darf aber der Fall nicht verloren gehen, da Profil das prüft
-        If eins > 0 Then
+        ' adds 2, FD3 adds 4. If FD1 and FD3 both read "AUS OE", ausOeMaske is 5.
+        ausOeMaske = 0
+        If fds.m_FD1_Aktiv Then ausOeMaske += IIf(AddFDef(rs, fds.m_FD1, "1") > 0, 1, 0)
+        If fds.m_FD2_Aktiv Then ausOeMaske += IIf(AddFDef(rs, fds.m_FD2, "2") > 0, 2, 0)
+        If fds.m_FD3_Aktiv Then ausOeMaske += IIf(AddFDef(rs, fds.m_FD3, "3") > 0, 4, 0)
+        addIt = True            'Dumm, bei ausOeMaske = 0 darf aber der Fall nicht verloren gehen, da Profil das prüft
+        If ausOeMaske > 0 Then
             If FieldExists(rs, "OE_ID") Then
                 If Not IsDBNull(rs("OE_ID")) Then
                     If rs("OE_ID") <> "" Then
@@ -152,13 +152,13 @@ Public Class Privileg
                         For Each r As DataRow In oeTab.Rows
                             Dim myFDS As New FeindefinitionsSatz
                             myFDS.Copy(fds)
-                            If eins And 1 Then
+                            If ausOeMaske And 1 Then
                                 AddFDef(r, myFDS.m_FD1, "1")
                             End If
-                            If eins And 2 Then
+                            If ausOeMaske And 2 Then
                                 AddFDef(r, myFDS.m_FD2, "2")
                             End If
-                            If eins And 4 Then
+                            If ausOeMaske And 4 Then
                                 AddFDef(r, myFDS.m_FD3, "3")
                             End If
                             myFDS.SetCompStr()
@@ -202,7 +202,7 @@ Public Class Privileg
         If Not IsDBNull(rs("FD" & fdefnr & "Wert")) Then
             fdef.m_Wert = Convert.ToString(rs("FD" & fdefnr & "Wert"))
             ' "AUS OE" returns before the text and attribute columns are read, so those fields
-            ' stay empty for this definition. The caller counts a return of 1 towards eins.
+            ' stay empty for this definition. The caller counts a return of 1 towards ausOeMaske.
             If fdef.m_Wert = "AUS OE" Then Return 1
         End If
         If FieldExists(rs, "Txt" & fdefnr) Then
@@ -212,7 +212,7 @@ Public Class Privileg
         End If
         ' The same column, EIGS_ATTR_KZ_1, decides for all three definitions whether the attribute
         ' columns are read.
-        fdef.m_Attr = IIf(UCase$(Convert.ToString(rs("EIGS_ATTR_KZ_1"))) = "J", True, False)
+        fdef.m_Attr = UCase$(Convert.ToString(rs("EIGS_ATTR_KZ_1"))) = "J"
         If fdef.m_Attr Then
             ' These attribute values are upper-cased, unlike the privilege flags in Init.
             fdef.m_AEND = IIf(IsDBNull(rs("FD" & fdefnr & "AEND")), "", UCase$(Convert.ToString(rs("FD" & fdefnr & "AEND"))))

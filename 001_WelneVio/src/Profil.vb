@@ -16,7 +16,7 @@ Public Class Profil
 
     Public m_Privilegien As Dictionary(Of String, Privileg)
 
-    Private Sub Class_Initialize_Renamed()
+    Private Sub InitializeCollections()
         m_Privilegien = New Dictionary(Of String, Privileg)
         m_Aufbau = New Collection
         m_User = New Collection
@@ -24,7 +24,7 @@ Public Class Profil
 
     Sub New()
 
-        Class_Initialize_Renamed()
+        InitializeCollections()
     End Sub
 
     Sub AddUsers(prof As Profil)

@@ -526,9 +526,7 @@ Public Module Globals
     End Function
 
     Friend Function GetUserName() As String
-        Dim uNm As String
-        uNm = System.Environment.UserName
-        Return uNm
+        Return System.Environment.UserName
     End Function
 
     ''' <summary>
