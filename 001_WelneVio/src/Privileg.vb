@@ -27,12 +27,12 @@ Public Class Privileg
     ''' Both dictionaries are keyed by m_CompStr. Equal entries collapse to one, and Comp treats a
     ''' key missing on the other side as a difference.
     ''' </summary>
-    Public m_Feindefintionssatz As Dictionary(Of String, FeindefinitionsSatz)
+    Public m_Feindefinitionssatz As Dictionary(Of String, FeindefinitionsSatz)
     Public m_Eigenschaften As Dictionary(Of String, Eigenschaft)
     Public m_Erläuterungen As String = ""
     Public m_UrsprungText As String = ""        'aus welchem Ursprung kommt ein Unterschied
     Private Sub InitializeCollections()
-        m_Feindefintionssatz = New Dictionary(Of String, FeindefinitionsSatz)
+        m_Feindefinitionssatz = New Dictionary(Of String, FeindefinitionsSatz)
         m_Eigenschaften = New Dictionary(Of String, Eigenschaft)
     End Sub
     Public Sub New()
@@ -108,7 +108,7 @@ Public Class Privileg
                                     myEig.Copy(e)
                                     myEig.SetAusOE(r)
                                     myEig.SetCompStr()
-                                    If Not m_Feindefintionssatz.ContainsKey(myEig.m_CompStr) Then
+                                    If Not m_Feindefinitionssatz.ContainsKey(myEig.m_CompStr) Then
                                         AddEigenschaft2(myEig)
                                     End If
                                 End With
@@ -165,8 +165,8 @@ Public Class Privileg
                             ' addIt only turns False when an OE row adds a new key. If every
                             ' OE-derived set is already present, the row's own set is still stored
                             ' below.
-                            If Not m_Feindefintionssatz.ContainsKey(myFDS.m_CompStr) Then
-                                m_Feindefintionssatz.Add(myFDS.m_CompStr, myFDS)
+                            If Not m_Feindefinitionssatz.ContainsKey(myFDS.m_CompStr) Then
+                                m_Feindefinitionssatz.Add(myFDS.m_CompStr, myFDS)
                                 addIt = False
                             End If
                             myFDS = Nothing
@@ -181,8 +181,8 @@ Public Class Privileg
             ' A set with no active definition is never stored, so an empty set cannot show up as a
             ' difference in Comp.
             If fds.m_FD1_Aktiv Or fds.m_FD2_Aktiv Or fds.m_FD3_Aktiv Then
-                If Not m_Feindefintionssatz.ContainsKey(fds.m_CompStr) Then
-                    m_Feindefintionssatz.Add(fds.m_CompStr, fds)
+                If Not m_Feindefinitionssatz.ContainsKey(fds.m_CompStr) Then
+                    m_Feindefinitionssatz.Add(fds.m_CompStr, fds)
                 End If
             End If
         End If
@@ -297,11 +297,11 @@ Public Class Privileg
         If m_Erläuterungen <> "" Then
             s = s & IIf(s <> "", vbCrLf & vbCrLf, "") & m_Erläuterungen
         End If
-        If m_Feindefintionssatz.Count > 0 Then
+        If m_Feindefinitionssatz.Count > 0 Then
             If oneLine Then
                 subpart = "Feindefinitionen    Wert                  Ein. Änd. Lös. Drk. Exp. Grf. Aus."
             End If
-            For Each fs As FeindefinitionsSatz In m_Feindefintionssatz.Values
+            For Each fs As FeindefinitionsSatz In m_Feindefinitionssatz.Values
                 If oneLine Then
                     subpart = subpart & vbCrLf & fs.DumpAll(oneLine)
                 Else
@@ -430,9 +430,9 @@ Public Class Privileg
         priv.ResetComp()
         ' Matching by key only happens when both sides have fine definition sets. Otherwise the
         ' difference in count is added to unt without writing any rows.
-        If m_Feindefintionssatz.Count > 0 And priv.m_Feindefintionssatz.Count > 0 Then
-            For Each fs As FeindefinitionsSatz In m_Feindefintionssatz.Values
-                If Not priv.m_Feindefintionssatz.ContainsKey(fs.m_CompStr) Then
+        If m_Feindefinitionssatz.Count > 0 And priv.m_Feindefinitionssatz.Count > 0 Then
+            For Each fs As FeindefinitionsSatz In m_Feindefinitionssatz.Values
+                If Not priv.m_Feindefinitionssatz.ContainsKey(fs.m_CompStr) Then
                     If dt Is Nothing Then
                         unt = 1
                         Exit Sub
@@ -473,8 +473,8 @@ Public Class Privileg
                 End If
                 fs = Nothing
             Next
-            For Each fs As FeindefinitionsSatz In priv.m_Feindefintionssatz.Values
-                If Not m_Feindefintionssatz.ContainsKey(fs.m_CompStr) Then
+            For Each fs As FeindefinitionsSatz In priv.m_Feindefinitionssatz.Values
+                If Not m_Feindefinitionssatz.ContainsKey(fs.m_CompStr) Then
                     If dt Is Nothing Then
                         unt = 1
                         Exit Sub
@@ -515,7 +515,7 @@ Public Class Privileg
             Next
         Else
             ' If one side has 3 sets and the other has none, unt grows by 3 and no row is written.
-            unt += Math.Abs(m_Feindefintionssatz.Count - priv.m_Feindefintionssatz.Count)
+            unt += Math.Abs(m_Feindefinitionssatz.Count - priv.m_Feindefinitionssatz.Count)
         End If
         If unt > G_NeededMatch Then Exit Sub
         ' Properties are matched in both directions. Every key missing on the other side writes a
@@ -611,8 +611,8 @@ Public Class Privileg
     ''' Clears the match marks on all sets and properties so a later comparison starts unmarked.
     ''' </summary>
     Public Sub ResetComp()
-        If m_Feindefintionssatz.Count > 0 Then
-            For Each fs As FeindefinitionsSatz In m_Feindefintionssatz.Values
+        If m_Feindefinitionssatz.Count > 0 Then
+            For Each fs As FeindefinitionsSatz In m_Feindefinitionssatz.Values
                 fs.m_Comp = False
             Next
         End If
@@ -653,11 +653,11 @@ Public Class Privileg
             m_Eigenschaften.Add(myEig.m_CompStr, myEig)
             ign = Nothing
         Next
-        For Each fs As FeindefinitionsSatz In Ber.m_Feindefintionssatz.Values
+        For Each fs As FeindefinitionsSatz In Ber.m_Feindefinitionssatz.Values
             Dim myFDefS As New FeindefinitionsSatz
             myFDefS.Copy(fs)
             ' Fine definition sets are stored under the upper-cased comparison string.
-            m_Feindefintionssatz.Add(myFDefS.m_CompStr, myFDefS)
+            m_Feindefinitionssatz.Add(myFDefS.m_CompStr, myFDefS)
             fs = Nothing
         Next
 

@@ -56,7 +56,7 @@ Module Programm
             'Wenn commandline als Daten übergeben werden, dann Import starten
             Dim Args() As String = Environment.GetCommandLineArgs()
             ' Any argument starts the import instead of the main window. Args(0) is the program
-            ' path, so Args(1) and Args(2), when given, are handed to ImportDatenAccesToDb.
+            ' path, so Args(1) and Args(2), when given, are handed to ImportDatenAccessToDb.
             If Args.Count > 1 Then
                 Dim db As Daten.LocalDb
                 ' The tables of a new database are created from the statement files, as at the start.
@@ -87,7 +87,7 @@ Module Programm
 
                     db = New Daten.LocalDb(sPath, False, "IKSM-" & Environment.UserName)
                 End If
-                db.ImportDatenAccesToDb(Args(1), If(Args.Count > 2, Args(2), ""))
+                db.ImportDatenAccessToDb(Args(1), If(Args.Count > 2, Args(2), ""))
             Else
                 If GUseSql = True Then
                     If GConnString = "" Then

@@ -22,9 +22,9 @@ Public Class ReportTests
             GBasisDataReport = GBasisData
             Dim mdb = Path.Combine(server.Folder, "pool.mdb")
             DecompressFile(Path.GetFullPath(Path.Combine(Data, "..", "..", "..", "..", "..", "001_WelneVio", "src", "bin", "Debug", "net48", "KURS_Datenpool_Beispiel.gz")), mdb)
-            GBasisData.ImportDatenAccesToDb(mdb, "")
+            GBasisData.ImportDatenAccessToDb(mdb, "")
             For Each sample In Directory.GetFiles(Path.GetFullPath(Path.Combine(Data, "..", "..", "..", "..", "..", "001_WelneVio", "src", "bin", "Debug", "net48")), "MIDETRA-Miner-*.mdb")
-                GBasisData.ImportDatenAccesToDb(sample, "")
+                GBasisData.ImportDatenAccessToDb(sample, "")
             Next
             GBasisData.SetVonAndBis("S_KURS_Imports")
             GBasisData.ExecuteCreateStatements()

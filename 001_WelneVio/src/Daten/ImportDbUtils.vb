@@ -82,7 +82,7 @@ Public Class ImportDbUtils
             Dim dataInfoTable = sourceCommand.ExecuteReader().GetSchemaTable()
 
             Dim oInsCommand = destination.CreateCommand
-            Dim oInsErrorCommant = destination.CreateCommand
+            Dim oInsErrorCommand = destination.CreateCommand
             Dim fields As String = String.Empty
             Dim parameters As String = String.Empty
             Dim destinationTableSql As String
@@ -210,9 +210,9 @@ Public Class ImportDbUtils
                     .CommandTimeout = iCommandTimeout
                 End With
             End If
-            oInsErrorCommant.CommandText = "INSERT INTO [IMPORTERRORS_" & destinationTableName.ToUpper & "] (ERROR_DATETIME, ERROR_ROW, ERROR_MSG) VALUES ('now'), @ErrorRow, @ErrorMsg);"
+            oInsErrorCommand.CommandText = "INSERT INTO [IMPORTERRORS_" & destinationTableName.ToUpper & "] (ERROR_DATETIME, ERROR_ROW, ERROR_MSG) VALUES ('now'), @ErrorRow, @ErrorMsg);"
 
-            With oInsErrorCommant
+            With oInsErrorCommand
                 .Parameters.Add(New SqlParameter("@ErrorRow", SqlDbType.NVarChar))
                 .Parameters.Add(New SqlParameter("@ErrorMsg", SqlDbType.NVarChar))
                 .CommandTimeout = iCommandTimeout

@@ -8,7 +8,7 @@ Imports ADODB
 Namespace Daten
     Public Class LocalDb
         Friend LConnection As SqlConnection
-        Friend LConnetionString As String
+        Friend LConnectionString As String
 
         Private sLogFile As String
         Private dbName As String
@@ -24,12 +24,12 @@ Namespace Daten
             ' For a rebuild the connection goes to master, because the user's database is about to
             ' be dropped.
             If deleteOldDatabse = False Then
-                LConnetionString = String.Format("Data Source=(localdb)\MSSQLLocalDB;Initial Catalog={0};Integrated Security=True;Connect Timeout=900", dbname)
+                LConnectionString = String.Format("Data Source=(localdb)\MSSQLLocalDB;Initial Catalog={0};Integrated Security=True;Connect Timeout=900", dbname)
             Else
-                LConnetionString = "Data Source=(localdb)\MSSQLLocalDB;Initial Catalog=master;Integrated Security=True;Connect Timeout=900"
+                LConnectionString = "Data Source=(localdb)\MSSQLLocalDB;Initial Catalog=master;Integrated Security=True;Connect Timeout=900"
             End If
             sLogFile = sFileName.Replace(".mdf", "_log.ldf")
-            LConnection = New SqlConnection With {.ConnectionString = LConnetionString}
+            LConnection = New SqlConnection With {.ConnectionString = LConnectionString}
             ' The parameter only chose the catalog in the connection string above; from here on
             ' the stored setting decides whether the database is dropped and rebuilt.
             deleteOldDatabse = CBool(GetSetting("Valdatec", "IKSM", "DeleteOldDatabase", "False"))
@@ -44,7 +44,7 @@ Namespace Daten
                         ' Saved as "true" so that after the restart the database is dropped and
                         ' rebuilt.
                         SaveSetting("Valdatec", "IKSM", "DeleteOldDatabase", "true")
-                        LConnetionString = "Data Source=(localdb)\MSSQLLocalDB;Initial Catalog=master;Integrated Security=True;Connect Timeout=900"
+                        LConnectionString = "Data Source=(localdb)\MSSQLLocalDB;Initial Catalog=master;Integrated Security=True;Connect Timeout=900"
                         deleteOldDatabase(dbname, sFileName)
                         restartApp = True
                         Exit Sub
@@ -60,11 +60,11 @@ Namespace Daten
                     deleteOldDatabase(dbname, sFileName)
                     CreateDatabase(dbname, sFileName)
                     SaveSetting("Valdatec", "IKSM", "DeleteOldDatabase", "false")
-                    LConnetionString = String.Format("Data Source=(localdb)\MSSQLLocalDB;Initial Catalog={0};Integrated Security=True;Connect Timeout=190", dbname)
+                    LConnectionString = String.Format("Data Source=(localdb)\MSSQLLocalDB;Initial Catalog={0};Integrated Security=True;Connect Timeout=190", dbname)
                     ' ConnectionString can only be changed on a closed SqlConnection, so it is
                     ' closed before switching from master to the user's catalog.
                     LConnection.Close()
-                    LConnection.ConnectionString = LConnetionString
+                    LConnection.ConnectionString = LConnectionString
                     ExecuteTableCreateStatements()
                     ' Targets the database named "IKSM-" plus the Windows user name.
                     ExecuteCommandNonQuery($"ALTER DATABASE [IKSM-{Environment.UserName}] SET RECOVERY SIMPLE")
@@ -186,8 +186,8 @@ Namespace Daten
             ShrinkLogFile()
 
             ' This local connection shadows the field, so each call runs on its own connection
-            ' built from the current LConnetionString and the field stays untouched.
-            Using LConnection As New SqlConnection With {.ConnectionString = LConnetionString}
+            ' built from the current LConnectionString and the field stays untouched.
+            Using LConnection As New SqlConnection With {.ConnectionString = LConnectionString}
                 If LConnection.State = ConnectionState.Closed Then LConnection.Open()
                 Using sqlQuery As SqlCommand = LConnection.CreateCommand
                     G_RE.m_HelpClass.g_currentCommand = sqlQuery
@@ -265,19 +265,19 @@ Namespace Daten
                 End Using
             End Using
         End Function
-        Public Overridable Sub ImportDatenAccesToDb(ByVal sPathAcces As String, Optional ByVal sPw As String = "")
+        Public Overridable Sub ImportDatenAccessToDb(ByVal sPathAccess As String, Optional ByVal sPw As String = "")
 
             G_RE.ShowSplashScreen("Import Daten", "", False)
             Dim AccessConnection As OleDbConnection
             Try
                 ' The first attempt uses no password; only if opening fails is it repeated with
                 ' sPw. The Jet OLEDB 4.0 provider is only available to 32-bit processes.
-                AccessConnection = New OleDbConnection With {.ConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source='" & sPathAcces & "';"}
+                AccessConnection = New OleDbConnection With {.ConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source='" & sPathAccess & "';"}
 
                 AccessConnection.Open()
             Catch ex As Exception
                 Dim vAccessConnection As New OleDbConnection
-                vAccessConnection.ConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source='" & sPathAcces & "';Jet OLEDB:Database Password=" & sPw & ";"
+                vAccessConnection.ConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source='" & sPathAccess & "';Jet OLEDB:Database Password=" & sPw & ";"
                 AccessConnection = vAccessConnection
                 AccessConnection.Open()
             End Try
@@ -286,7 +286,7 @@ Namespace Daten
             Dim dteStart = Now
 
             Dim ltables As List(Of String)
-            ltables = ListAccessTables(sPathAcces, sPw)
+            ltables = ListAccessTables(sPathAccess, sPw)
             For Each CurrentTable As String In ltables
                 ' Checked before each table; tables already copied stay in the database.
                 If G_RE.m_HelpClass.m_CancelAction Then Exit For
@@ -378,7 +378,7 @@ Namespace Daten
         Friend Overridable Function GetSchemaDataTable(ByVal sCommand As String) As DataTable
             Using dt As New DataTable
                 Using LConnection As New SqlConnection
-                    LConnection.ConnectionString = LConnetionString
+                    LConnection.ConnectionString = LConnectionString
                     If LConnection.State = ConnectionState.Closed Then LConnection.Open()
                     Dim LDBCommand2 As New SqlCommand() With {.Connection = LConnection}
                     Using LDBCommand As SqlCommand = LDBCommand2

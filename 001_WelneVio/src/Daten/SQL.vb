@@ -26,11 +26,11 @@ Public Class SQL
     Sub New(ByVal Schema As String, ByVal conectionstring As String, Optional ByVal reload As Boolean = False)
         MyBase.New(Schema, conectionstring, reload)
         lSchema = Schema
-        LConnetionString = conectionstring
-        LConnection = New SqlClient.SqlConnection With {.ConnectionString = LConnetionString}
+        LConnectionString = conectionstring
+        LConnection = New SqlClient.SqlConnection With {.ConnectionString = LConnectionString}
         ' The connection string must contain "database=" (any case) followed later by ";", or
         ' Substring throws. "Server=x;Database=Rep;..." yields dbName "rep", lowercased.
-        Dim SelString As String = LConnetionString.ToLower.Substring(LConnetionString.ToLower.IndexOf("database="))
+        Dim SelString As String = LConnectionString.ToLower.Substring(LConnectionString.ToLower.IndexOf("database="))
         dbName = SelString.Substring(9, SelString.IndexOf(";") - 9)
 
         Try
@@ -405,7 +405,7 @@ sCommand.ToLower.Contains($"a_MA_UserOEBase.OE_SCHL, Left([OE_T].[OE_SCHL], 3)".
         End If
 
         Dim anzahl As Integer
-        Using conn As New SqlClient.SqlConnection With {.ConnectionString = LConnetionString}
+        Using conn As New SqlClient.SqlConnection With {.ConnectionString = LConnectionString}
 
             If conn.State = ConnectionState.Closed Then
                 conn.Open()
@@ -525,7 +525,7 @@ Or ex.Message.Contains("is invalid in the select list because") Or ex.Message.Co
 
         End Using
     End Sub
-    Public Overrides Sub ImportDatenAccesToDb(ByVal sPathAcces As String, Optional sPw As String = "")
+    Public Overrides Sub ImportDatenAccessToDb(ByVal sPathAccess As String, Optional sPw As String = "")
 
         Dim MyConn As System.Data.OleDb.OleDbConnection
         Try
@@ -533,18 +533,18 @@ Or ex.Message.Contains("is invalid in the select list because") Or ex.Message.Co
             ' Opens without a password first; if that fails, it retries with sPw, and a second
             ' failure propagates. An apostrophe in the path breaks the quoted Data Source. The Jet
             ' 4.0 provider only loads in a 32-bit process.
-            MyConn.ConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source='" & sPathAcces & "';"
+            MyConn.ConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source='" & sPathAccess & "';"
             MyConn.Open()
         Catch ex As System.Exception
             Dim MyConn2 As New OleDbConnection
-            MyConn2.ConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source='" & sPathAcces & "';Jet OLEDB:Database Password=" & sPw & ";"
+            MyConn2.ConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source='" & sPathAccess & "';Jet OLEDB:Database Password=" & sPw & ";"
             MyConn = MyConn2
             MyConn.Open()
         End Try
 
         Dim imp As New ImportDbUtils
         Dim start As DateTime = Now
-        For Each sTableName As String In ListAccessTables(sPathAcces, sPw)
+        For Each sTableName As String In ListAccessTables(sPathAccess, sPw)
             Try
                 ' A table that fails to copy is skipped silently and the import goes on.
                 imp.CopyOdbcDataToLocalDb(MyConn, LConnection, "SELECT * from [" & sTableName & "];", sTableName, True, False, False, True, True, 30, 0L, True, lSchema)

@@ -82,7 +82,7 @@ Public Class RibbonMainForm1
                 End If
 
             Else
-                GBasisData.ImportDatenAccesToDb(Application.StartupPath & "\KURS_Datenpool-" & Environment.UserName & ".mdb", DoThat("<ACCESS_DB_PASSWORD>"))
+                GBasisData.ImportDatenAccessToDb(Application.StartupPath & "\KURS_Datenpool-" & Environment.UserName & ".mdb", DoThat("<ACCESS_DB_PASSWORD>"))
             End If
             G_RE.UpdateSplashScreen("Bitte warten, Kursobjekte werden erzeugt", False)
             ' Statement files are stored encrypted and decrypted before they run.

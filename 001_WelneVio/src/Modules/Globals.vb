@@ -60,7 +60,7 @@ Public Module Globals
     Friend G_MdbGroesseLastReport As Long
     Friend G_FormularOk As Boolean
 
-    Friend G_cParamters As Collection
+    Friend G_cParameters As Collection
 
     Friend G_SollPrivilegZeile As Long
     Friend G_SollPrivilegSpalte As Long
@@ -553,13 +553,13 @@ Public Module Globals
     End Function
 
     ''' <summary>
-    ''' Returns "" when the key is not in G_cParamters, so callers cannot tell a missing parameter
+    ''' Returns "" when the key is not in G_cParameters, so callers cannot tell a missing parameter
     ''' from an empty one.
     ''' </summary>
     Public Function GetGlobalParameter(s As String) As String
         Dim tmp As String
-        If Helper.CollectionValueExists(G_cParamters, s) Then
-            tmp = G_cParamters.Item(s)
+        If Helper.CollectionValueExists(G_cParameters, s) Then
+            tmp = G_cParameters.Item(s)
         Else
             tmp = ""
         End If

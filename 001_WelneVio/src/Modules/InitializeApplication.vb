@@ -62,7 +62,7 @@ Module InitializeApplication
                     If pId Is Nothing OrElse pId.ExitCode <> 0 Then Exit Function
 
                 Else
-                    GBasisData.ImportDatenAccesToDb(strDBPathType, DoThat("hWiu65x!5uZu)6$_8"))
+                    GBasisData.ImportDatenAccessToDb(strDBPathType, DoThat("hWiu65x!5uZu)6$_8"))
                 End If
 
                 ' The hash is taken over only after the import, so an error during the import
@@ -135,7 +135,7 @@ ErrorLabel:
                     If pId Is Nothing OrElse pId.ExitCode <> 0 Then Exit Function
 
                 Else
-                    GBasisData.ImportDatenAccesToDb(strDBPathType, DoThat("hWiu65x!5uZu)6$_8"))
+                    GBasisData.ImportDatenAccessToDb(strDBPathType, DoThat("hWiu65x!5uZu)6$_8"))
                 End If
 
 
@@ -205,7 +205,7 @@ ErrorLabel:
                     If pId Is Nothing OrElse pId.ExitCode <> 0 Then Exit Function
 
                 Else
-                    GBasisData.ImportDatenAccesToDb(strDBPathType, DoThat("hWiu65x!5uZu)6$_8"))
+                    GBasisData.ImportDatenAccessToDb(strDBPathType, DoThat("hWiu65x!5uZu)6$_8"))
                 End If
 
                 G_HashIndiv = NewHash
