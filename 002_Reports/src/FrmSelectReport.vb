@@ -22,7 +22,7 @@ Public Class FrmSelectReport
     End Sub
 
     ''' <summary>
-    ''' m_ReportEngine is assigned before InitializeComponent because FIllList, called right after,
+    ''' m_ReportEngine is assigned before InitializeComponent because FillList, called right after,
     ''' reads the configuration paths from it.
     ''' </summary>
     Public Sub New(re As CReportEngine)
@@ -33,7 +33,7 @@ Public Class FrmSelectReport
 
 
         ' Add any initialization after the InitializeComponent() call.
-        FIllList()
+        FillList()
         Me.Text = BRATELIOTranslation.SWBLFMT0("ReportEngine_35", "Libs")
         Me.BtnUngefiltertenReportAnzeigen.Text = BRATELIOTranslation.SWBLFMT0("ReportEngine_28", "Libs")
         Me.BtnFilter.Text = BRATELIOTranslation.SWBLFMT0("ReportEngine_27", "Libs")
@@ -64,16 +64,16 @@ Public Class FrmSelectReport
     Private Sub BtnShowUnfilteredReport_Click(sender As Object, e As EventArgs) Handles BtnUngefiltertenReportAnzeigen.Click
         m_ReportEngine.CloseSplashScreen()
 
-        Dim atode As Integer = 0
-        Dim atodname As String = ""
+        Dim reportId As Integer = 0
+        Dim reportName As String = ""
 
         m_ReportEngine.m_HelpClass.m_CancelAction = False
         ' Column 0 holds the report id only on report rows. On group rows the parse fails and
-        ' atode stays 0, which leads to the message below.
-        Integer.TryParse(CStr(Me.TreeListReports.Selection(0).GetValue(0)), atode)
-        atodname = CStr(Me.TreeListReports.Selection(0).GetValue(1))
+        ' reportId stays 0, which leads to the message below.
+        Integer.TryParse(CStr(Me.TreeListReports.Selection(0).GetValue(0)), reportId)
+        reportName = CStr(Me.TreeListReports.Selection(0).GetValue(1))
 
-        If atode = 0 Then
+        If reportId = 0 Then
             MessageBox.Show(BRATELIOTranslation.SWBLFMT0("ReportEngine_6", "Libs"))
             Exit Sub
         End If
@@ -81,20 +81,20 @@ Public Class FrmSelectReport
             Dim _report As Report
             ' The report file comes from the fifth menu field when one was given. Otherwise the
             ' default name is used, e.g. id 12 gives "Report12.cfg".
-            If m_Filenames.ContainsKey(atode) Then
-                _report = New Report(atodname, atode,
-                                     IO.Path.Combine(m_ReportEngine.m_CfgReportPath, m_Filenames(atode)),
+            If m_Filenames.ContainsKey(reportId) Then
+                _report = New Report(reportName, reportId,
+                                     IO.Path.Combine(m_ReportEngine.m_CfgReportPath, m_Filenames(reportId)),
                                      m_ReportEngine, True)
             Else
-                _report = New Report(atodname, atode,
+                _report = New Report(reportName, reportId,
                                      IO.Path.Combine(m_ReportEngine.m_CfgReportPath,
-                                                     "Report" & CStr(atode) & ".cfg"), m_ReportEngine, True)
+                                                     "Report" & CStr(reportId) & ".cfg"), m_ReportEngine, True)
             End If
 
             m_ReportEngine.AddStandardFilters(_report)
             Dim errMsg As String = ""
             ' The SQL is checked before any filter window is opened or any connection is made.
-            If Not m_ReportEngine.CheckSQLValidty(_report.SSelect, errMsg) Then
+            If Not m_ReportEngine.CheckSQLValidity(_report.SSelect, errMsg) Then
                 BRATELIODialogs.ErrMsgBox(errMsg)
                 Exit Sub
             End If
@@ -103,7 +103,7 @@ Public Class FrmSelectReport
             If Not m_ReportEngine.m_HelpClass.m_CancelAction Then
                 If Not IsNothing(_report.Filters) Then
                     m_ReportEngine.OpenConnection()
-                    Dim frmFilter As FrmFilter = FrmFilter.GetOpendForm(m_ReportEngine, _report)
+                    Dim frmFilter As FrmFilter = FrmFilter.GetOpenedForm(m_ReportEngine, _report)
                     If Not frmFilter.IsDisposed Then frmFilter.AllDataToTable()
                     m_ReportEngine.CloseConnection()
                 End If
@@ -125,7 +125,7 @@ Public Class FrmSelectReport
 
     End Sub
 
-    Private Sub FIllList()
+    Private Sub FillList()
         Dim file As String = Path.Combine(m_ReportEngine.m_CfgConfigPath, m_ReportEngine.m_CfgReportMenuFilename)
 
         Dim cfgr As New SWBLCCfgReader(System.Text.Encoding.UTF8)
@@ -149,7 +149,7 @@ Public Class FrmSelectReport
             dictNodes.Add(0, Nothing)
             If sectionText = "" Then
                 Dim sr As New StreamReader(file)
-                FIllList(sr, dictNodes)
+                FillList(sr, dictNodes)
                 sr.Close()
             Else
                 Dim e As New System.Text.UTF8Encoding()
@@ -160,7 +160,7 @@ Public Class FrmSelectReport
                 ms.Position = 0
 
                 Dim sr As New StreamReader(ms)
-                FIllList(sr, dictNodes)
+                FillList(sr, dictNodes)
                 sr.Close()
             End If
 
@@ -168,7 +168,7 @@ Public Class FrmSelectReport
         End If
     End Sub
 
-    Private Sub FIllList(ByRef sr As StreamReader, ByRef dictNodes As Dictionary(Of Integer, TreeListNode))
+    Private Sub FillList(ByRef sr As StreamReader, ByRef dictNodes As Dictionary(Of Integer, TreeListNode))
         Dim line As String
         Do
             line = sr.ReadLine()
@@ -248,14 +248,14 @@ Public Class FrmSelectReport
     Private Sub BtnFilter_Click(sender As Object, e As EventArgs) Handles BtnFilter.Click
         m_ReportEngine.CloseSplashScreen()
 
-        Dim atode As Integer
-        Dim atodname As String = ""
+        Dim reportId As Integer
+        Dim reportName As String = ""
 
         m_ReportEngine.m_HelpClass.m_CancelAction = False
-        Integer.TryParse(CStr(Me.TreeListReports.Selection(0).GetValue(0)), atode)
-        atodname = CStr(Me.TreeListReports.Selection(0).GetValue(1))
+        Integer.TryParse(CStr(Me.TreeListReports.Selection(0).GetValue(0)), reportId)
+        reportName = CStr(Me.TreeListReports.Selection(0).GetValue(1))
 
-        If atode = 0 Then
+        If reportId = 0 Then
             MessageBox.Show(BRATELIOTranslation.SWBLFMT0("ReportEngine_6", "Libs"))
             Exit Sub
         End If
@@ -263,15 +263,15 @@ Public Class FrmSelectReport
         Try
             ' The report file comes from the fifth menu field when one was given, as for the
             ' unfiltered report.
-            Dim report As New Report(atodname, atode, IO.Path.Combine(m_ReportEngine.m_CfgReportPath, If(m_Filenames.ContainsKey(atode), m_Filenames(atode), "Report" & CStr(atode) & ".cfg")), m_ReportEngine, False)
+            Dim report As New Report(reportName, reportId, IO.Path.Combine(m_ReportEngine.m_CfgReportPath, If(m_Filenames.ContainsKey(reportId), m_Filenames(reportId), "Report" & CStr(reportId) & ".cfg")), m_ReportEngine, False)
             m_ReportEngine.AddStandardFilters(report)
             Dim errMsg As String = ""
-            If Not m_ReportEngine.CheckSQLValidty(report.SSelect, errMsg) Then
+            If Not m_ReportEngine.CheckSQLValidity(report.SSelect, errMsg) Then
                 BRATELIODialogs.ErrMsgBox(errMsg)
                 Exit Sub
             End If
             m_ReportEngine.OpenConnection()
-            Dim frmFilter As FrmFilter = FrmFilter.GetOpendForm(m_ReportEngine, report)
+            Dim frmFilter As FrmFilter = FrmFilter.GetOpenedForm(m_ReportEngine, report)
             ' The filter window is shown modeless, so the connection is closed as soon as it is
             ' displayed. A window cancelled while it was built is already closed.
             If Not frmFilter.IsDisposed Then frmFilter.Show()
@@ -301,19 +301,19 @@ Public Class FrmSelectReport
     End Sub
 
     Private Sub TreeListReports_FocusedNodeChanged(sender As Object, e As FocusedNodeChangedEventArgs) Handles TreeListReports.FocusedNodeChanged
-        Dim atode As Integer
+        Dim reportId As Integer
         Dim abFilterDefiniert As Boolean
 
-        Integer.TryParse(CStr(Me.TreeListReports.Selection(0).GetValue(0)), atode)
+        Integer.TryParse(CStr(Me.TreeListReports.Selection(0).GetValue(0)), reportId)
         ' Group rows hide both buttons. A report row shows the filter button only when its cfg file
         ' has values in the "Filter" section.
-        If atode = 0 Then
+        If reportId = 0 Then
             BtnFilter.Visible = False
             BtnUngefiltertenReportAnzeigen.Visible = False
         Else
             Dim cfgr As New SWBLCCfgReader(System.Text.Encoding.UTF8)
             m_ReportEngine.GetCFGVars(cfgr)
-            cfgr.GetCFG(Path.Combine(m_ReportEngine.m_CfgReportPath, If(m_Filenames.ContainsKey(atode), m_Filenames(atode), "Report" & CStr(atode) & ".cfg")))
+            cfgr.GetCFG(Path.Combine(m_ReportEngine.m_CfgReportPath, If(m_Filenames.ContainsKey(reportId), m_Filenames(reportId), "Report" & CStr(reportId) & ".cfg")))
             cfgr.GetSection("Filter")
             abFilterDefiniert = cfgr.HasSectionValues()
             BtnFilter.Visible = abFilterDefiniert

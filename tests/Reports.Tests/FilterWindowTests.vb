@@ -70,7 +70,7 @@ Public Class FilterWindowTests
         Environment.SetEnvironmentVariable("TZ", "Europe/Berlin")
         TimeZoneInfo.ClearCachedData()
         Try
-            Dim first = FrmFilter.GetOpendForm(m_Engine, report)
+            Dim first = FrmFilter.GetOpenedForm(m_Engine, report)
             ' the wide filter starts a band below the tall list, not below the short filters beside it
             Assert.True(first.Controls("dtp" & m_Name & "Tag3").Top > 360)
             first.Show()
@@ -79,7 +79,7 @@ Public Class FilterWindowTests
             day(first).Value = #2024-03-05 12:00:00#
             first.Close()
             ' opened again, the window shows what it was left with
-            Dim second = FrmFilter.GetOpendForm(m_Engine, Gruppen(False))
+            Dim second = FrmFilter.GetOpenedForm(m_Engine, Gruppen(False))
             second.Show()
             Assert.Equal({1}, list(second).GetSelectedRows())
             Assert.Equal(#2024-03-05 12:00:00#, day(second).Value)
@@ -103,7 +103,7 @@ Public Class FilterWindowTests
 
     <Fact>
     Public Sub FilterButtonOpensTheMenusFileAndACancelledWindowStaysClosed()
-        Dim cancelled = FrmFilter.GetOpendForm(m_Engine, New Report("Abbruch", 8, Path.Combine(m_Dir, "Abbruch.cfg"), m_Engine, False))
+        Dim cancelled = FrmFilter.GetOpenedForm(m_Engine, New Report("Abbruch", 8, Path.Combine(m_Dir, "Abbruch.cfg"), m_Engine, False))
         Assert.True(cancelled.IsDisposed)
         Assert.Empty(cancelled.Controls)
 

@@ -10,7 +10,7 @@ Public Class FrmFilter
     Private _mReport As Report
     Private m_ReportEngine As CReportEngine
     ''' <summary>
-    ''' Holds the last constructed instance; GetOpendForm closes it before creating a new one.
+    ''' Holds the last constructed instance; GetOpenedForm closes it before creating a new one.
     ''' </summary>
     Friend Shared MForm As FrmFilter
 
@@ -31,7 +31,7 @@ Public Class FrmFilter
     Const C_ButtonY As Integer = 6
     Const C_CheckboxWidth As Integer = 18
 
-    Const C_ButtonWidht As Integer = 70
+    Const C_ButtonWidth As Integer = 70
     Const C_DateTimePickerWidth As Integer = 80 + 10
 
     Const C_SpaceBetweenControlsX As Integer = 3
@@ -47,7 +47,7 @@ Public Class FrmFilter
     Const C_MaxFormWidthBeforeControlAdd As Long = 1500
     Const C_MaxFormWidthAfterControlAdd As Long = 1900
 
-    Public Shared Function GetOpendForm(re As CReportEngine, report As Report) As FrmFilter
+    Public Shared Function GetOpenedForm(re As CReportEngine, report As Report) As FrmFilter
         ' Any open instance is closed first, so only one filter dialog exists at a time. A new
         ' form is built in every case.
         If IsNothing(MForm) Then
@@ -177,33 +177,33 @@ Public Class FrmFilter
                 If f1.Type = 0 Then
                     Dim resetBtn As DevExpress.XtraEditors.SimpleButton = New DevExpress.XtraEditors.SimpleButton()
                     resetBtn.Text = BRATELIOTranslation.SWBLFMT0("ReportEngine_14", "Libs")
-                    resetBtn.Width = C_ButtonWidht
+                    resetBtn.Width = C_ButtonWidth
                     resetBtn.Height = lblctrl.Height + C_SpaceBetweenControlsY
                     resetBtn.Top = CInt(nextControlY + rowMaxHeight + C_ButtonY)
                     ' Buttons are right-aligned to the filter width: reset at the right edge, then
                     ' save and load further left with 3 pixels between. Width 300 puts reset at
                     ' X+230, save at X+157 and load at X+84.
-                    resetBtn.Left = CInt(nextControlX + f1.Width - C_ButtonWidht)
+                    resetBtn.Left = CInt(nextControlX + f1.Width - C_ButtonWidth)
                     resetBtn.Name = "btnReset" + f1.Name
                     resetBtn.Visible = f1.Visible
                     AddHandler resetBtn.Click, AddressOf ResetFilter
                     Me.Controls.Add(resetBtn)
                     Dim saveBtn As DevExpress.XtraEditors.SimpleButton = New DevExpress.XtraEditors.SimpleButton()
                     saveBtn.Text = BRATELIOTranslation.SWBLFMT0("ReportEngine_15", "Libs")
-                    saveBtn.Width = C_ButtonWidht
+                    saveBtn.Width = C_ButtonWidth
                     saveBtn.Height = lblctrl.Height + C_SpaceBetweenControlsY
                     saveBtn.Top = CInt(nextControlY + rowMaxHeight + C_ButtonY)
-                    saveBtn.Left = CInt(nextControlX + f1.Width - 1 * C_ButtonWidht - C_SpaceBetweenControlsX - C_ButtonWidht)
+                    saveBtn.Left = CInt(nextControlX + f1.Width - 1 * C_ButtonWidth - C_SpaceBetweenControlsX - C_ButtonWidth)
                     saveBtn.Name = "btnSave" + f1.Name
                     saveBtn.Visible = f1.Visible
                     AddHandler saveBtn.Click, AddressOf SaveFilter
                     Me.Controls.Add(saveBtn)
                     Dim loadBtn As DevExpress.XtraEditors.SimpleButton = New DevExpress.XtraEditors.SimpleButton()
                     loadBtn.Text = BRATELIOTranslation.SWBLFMT0("ReportEngine_34", "Libs")
-                    loadBtn.Width = C_ButtonWidht
+                    loadBtn.Width = C_ButtonWidth
                     loadBtn.Height = lblctrl.Height + C_SpaceBetweenControlsY
                     loadBtn.Top = CInt(nextControlY + rowMaxHeight + C_ButtonY)
-                    loadBtn.Left = CInt(nextControlX + f1.Width - 1 * C_ButtonWidht - C_SpaceBetweenControlsX - C_ButtonWidht - C_SpaceBetweenControlsX - C_ButtonWidht)
+                    loadBtn.Left = CInt(nextControlX + f1.Width - 1 * C_ButtonWidth - C_SpaceBetweenControlsX - C_ButtonWidth - C_SpaceBetweenControlsX - C_ButtonWidth)
                     loadBtn.Name = "btnLoad" + f1.Name
                     loadBtn.Visible = f1.Visible
                     AddHandler loadBtn.Click, AddressOf LoadFilter
@@ -289,7 +289,7 @@ Public Class FrmFilter
         AddHandler btnOKay.Click, AddressOf BtnOkay_Click
         btnOKay.Left = 0 + C_FormBorderWidth
         btnOKay.Top = CInt(maxHeight + C_SpaceBetweenFilterY)
-        btnOKay.Width = C_ButtonWidht
+        btnOKay.Width = C_ButtonWidth
         ' Height is the outer size of the form, so the button height, spacing and 40 pixels for
         ' title bar and border are added to the content height.
         maxHeight += C_SpaceBetweenFilterY + btnOKay.Height + C_SpaceBetweenControlsY + C_FormBorderHeight
