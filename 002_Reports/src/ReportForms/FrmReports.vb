@@ -47,9 +47,9 @@ Public Class FrmReports
     Private Sub FrmReports_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         Dim reportTable As DataTable
         Dim ds As System.Data.Common.DbDataReader
-        Dim exolBusy As Boolean
+        Dim loopRun As Boolean
         Dim loopCounter As Integer
-        Dim ExtDDTmp As Collection
+        Dim reportVariables As Collection
         Dim schedulerCounter As Integer
 
         Try
@@ -71,7 +71,7 @@ Public Class FrmReports
                 btnSQL.Visible = True
             End If
 
-            Dim curNow2 As DateTime = Now
+            Dim runStart As DateTime = Now
 
             ' Escape sets m_CancelAction (see KeyDown). It is checked between the long steps so a
             ' run can stop without waiting for the end.
@@ -174,9 +174,9 @@ Public Class FrmReports
             m_ReportEngine.GetOpenConnection()
 
             reportTable = New DataTable
-            exolBusy = False
+            loopRun = False
             schedulerCounter = 0
-            ExtDDTmp = New Collection
+            reportVariables = New Collection
             ' Loop mode needs all three of save path, loop file name and LoopSelect to be
             ' non-empty. If the reader comes back as Nothing, the report runs once as a plain
             ' report.
@@ -187,7 +187,7 @@ Public Class FrmReports
                 ds = m_ReportEngine.ExecuteQueryReader(SQLTranslateVariables(_mReport.LoopSelect, Nothing, False, True, curNow), "", "", False)
                 If Not ds Is Nothing Then
                     reportTable.Load(ds)
-                    exolBusy = True
+                    loopRun = True
                 End If
             End If
 
@@ -199,11 +199,11 @@ Public Class FrmReports
                 m_ReportEngine.SetSchedulerAliveText(SWBLFMT2("ReportEngine_66", _mReport.Name, CStr(loopCounter), "Libs"))
                 loopCounter += 1
 
-                ExtDDTmp = New Collection
-                ExtDDTmp.Add(_mReport.Id, "REPORTNUMBER")
-                ExtDDTmp.Add(_mReport.Name, "REPORTNAME")
+                reportVariables = New Collection
+                reportVariables.Add(_mReport.Id, "REPORTNUMBER")
+                reportVariables.Add(_mReport.Name, "REPORTNAME")
 
-                If exolBusy = True Then
+                If loopRun = True Then
                     ' Ends the loop once every driving row is used. With zero driving rows, the
                     ' main query never runs.
                     If schedulerCounter >= reportTable.Rows.Count Then Exit Do
@@ -215,22 +215,22 @@ Public Class FrmReports
                             ' the lookup by the original column name below finds them. A driving
                             ' column named REPORTNUMBER or REPORTNAME collides with the keys
                             ' above, and Collection.Add raises an error.
-                            ExtDDTmp.Add(IIf(IsDBNull(reportTable.Rows(schedulerCounter)(column.ColumnName)) = False, reportTable.Rows(schedulerCounter)(column.ColumnName), ""), UCase(column.ColumnName))
+                            reportVariables.Add(IIf(IsDBNull(reportTable.Rows(schedulerCounter)(column.ColumnName)) = False, reportTable.Rows(schedulerCounter)(column.ColumnName), ""), UCase(column.ColumnName))
                         Next
                         ' Non-empty values of the remaining rows are appended with commas.
                         ' Example: CUSTNO values 10, DBNull and 30 give "10,30", ready for an IN
                         ' list in the main select.
                         If reportTable.Rows.Count > 1 Then
                             For schedulerCounter = 1 To (reportTable.Rows.Count - 1)
-                                Dim tmpExtDDval As String
-                                Dim tmpExtDDAppval As String
+                                Dim joinedValue As String
+                                Dim rowValue As String
                                 For Each column As DataColumn In reportTable.Columns()
-                                    tmpExtDDAppval = CStr(IIf(IsDBNull(reportTable.Rows(schedulerCounter)(column.ColumnName)) = False, reportTable.Rows(schedulerCounter)(column.ColumnName), ""))
-                                    If tmpExtDDAppval <> "" Then
-                                        tmpExtDDval = CStr(ExtDDTmp(column.ColumnName))
-                                        tmpExtDDval &= CStr(IIf(tmpExtDDval <> "", ",", "")) & tmpExtDDAppval
-                                        ExtDDTmp.Remove(column.ColumnName)
-                                        ExtDDTmp.Add(tmpExtDDval, UCase(column.ColumnName))
+                                    rowValue = CStr(IIf(IsDBNull(reportTable.Rows(schedulerCounter)(column.ColumnName)) = False, reportTable.Rows(schedulerCounter)(column.ColumnName), ""))
+                                    If rowValue <> "" Then
+                                        joinedValue = CStr(reportVariables(column.ColumnName))
+                                        joinedValue &= CStr(IIf(joinedValue <> "", ",", "")) & rowValue
+                                        reportVariables.Remove(column.ColumnName)
+                                        reportVariables.Add(joinedValue, UCase(column.ColumnName))
                                     End If
                                     If schedulerCounter = 2099 Then Exit For
                                 Next
@@ -238,7 +238,7 @@ Public Class FrmReports
                         End If
                     Else
                         For Each column As DataColumn In reportTable.Columns()
-                            ExtDDTmp.Add(IIf(IsDBNull(reportTable.Rows(schedulerCounter)(column.ColumnName)) = False, reportTable.Rows(schedulerCounter)(column.ColumnName), ""), UCase(column.ColumnName))
+                            reportVariables.Add(IIf(IsDBNull(reportTable.Rows(schedulerCounter)(column.ColumnName)) = False, reportTable.Rows(schedulerCounter)(column.ColumnName), ""), UCase(column.ColumnName))
                         Next
 
                         If _mReport.ShowVarInSplash <> "" Then
@@ -252,7 +252,7 @@ Public Class FrmReports
 
                 ' The select sees REPORTNUMBER, REPORTNAME and, in loop mode, the current driving
                 ' row's columns.
-                m_SQL = SQLTranslateVariables(_mReport.GetSelect, ExtDDTmp, False, True, curNow)
+                m_SQL = SQLTranslateVariables(_mReport.GetSelect, reportVariables, False, True, curNow)
                 ds = m_ReportEngine.ExecuteQueryReader(m_SQL, "", "", False)
                 If m_ReportEngine.m_HelpClass.m_CancelAction Then
                     m_ReportEngine.CloseConnection()
@@ -290,21 +290,21 @@ Public Class FrmReports
                 ' the saved temp layout is restored. Reset therefore returns to the configured
                 ' view, not the user's last layout. The stream is rewound so the reset can read it
                 ' from the start.
-                If exolBusy = False Or G_StartedByScheduler = False Then
+                If loopRun = False Or G_StartedByScheduler = False Then
                     GridView1.SaveLayoutToStream(m_DefaultViewStream)
                     m_DefaultViewStream.Seek(0, System.IO.SeekOrigin.Begin)
                 End If
 
-                ' Shows the row count and the seconds elapsed since curNow2, counted as second
+                ' Shows the row count and the seconds elapsed since runStart, counted as second
                 ' boundaries crossed.
-                lblDatarecord.Text = SWBLFMT2("ReportEngine_32", GridView1.RowCount.ToString, DateDiff(DateInterval.Second, curNow2, Now).ToString, "Libs")
+                lblDatarecord.Text = SWBLFMT2("ReportEngine_32", GridView1.RowCount.ToString, DateDiff(DateInterval.Second, runStart, Now).ToString, "Libs")
                 If m_ReportEngine.m_HelpClass.m_CancelAction Then
                     Me.Close()
                     m_ReportEngine.CloseSplashScreen()
                     Return
                 End If
 
-                If exolBusy = False Or G_StartedByScheduler = False Then
+                If loopRun = False Or G_StartedByScheduler = False Then
 
                     If m_ReportEngine.HasIndividualColumnHeaders Then
                         btnSwapColumnHeader.Visible = True
@@ -362,9 +362,9 @@ Public Class FrmReports
                 m_ReportEngine.SetSchedulerAliveText(SWBLFMT2("ReportEngine_66", _mReport.Name, CStr(loopCounter), "Libs"))
                 loopCounter += 1
 
-                If exolBusy = False Or G_StartedByScheduler = False Then Exit Do
+                If loopRun = False Or G_StartedByScheduler = False Then Exit Do
                 Dim savefile As String
-                savefile = SQLTranslateVariables(_mReport.m_ReportParameter.SchedulerSavePath & "\" & _mReport.m_ReportParameter.LoopSaveFilename, ExtDDTmp, True, False, curNow)
+                savefile = SQLTranslateVariables(_mReport.m_ReportParameter.SchedulerSavePath & "\" & _mReport.m_ReportParameter.LoopSaveFilename, reportVariables, True, False, curNow)
                 ' And binds tighter than Or. The condition reads as rows > 0, or rows = 0 with
                 ' LoopSaveEmpty set.
                 If (_mReport.SchedulerSaveType = "BOTH" Or _mReport.SchedulerSaveType = "FOLDER") AndAlso (resultcount > 0 Or resultcount = 0 And _mReport.m_ReportParameter.LoopSaveEmpty) Then
@@ -389,8 +389,8 @@ Public Class FrmReports
                     ElseIf FieldExists(reportTable, _mReport.SchedulerSendToField) = False Then
                         Err.Raise(513, , SWBLFMT2("ReportEngine_63", _mReport.SchedulerSendToField, _mReport.Name, "Libs"))
                     Else
-                        Dim mailSubject As String = SQLTranslateVariables(_mReport.m_ReportParameter.LoopMailHeader, ExtDDTmp, True, False, curNow)
-                        Dim mailBodie As String = SQLTranslateVariables(_mReport.m_ReportParameter.LoopMailBody, ExtDDTmp, True, False, curNow)
+                        Dim mailSubject As String = SQLTranslateVariables(_mReport.m_ReportParameter.LoopMailHeader, reportVariables, True, False, curNow)
+                        Dim mailBody As String = SQLTranslateVariables(_mReport.m_ReportParameter.LoopMailBody, reportVariables, True, False, curNow)
                         ' The row's send-to value is used when it is not DBNull and not empty,
                         ' otherwise the fallback address. If both are empty, no mail is sent for
                         ' this row and nothing is reported.
@@ -410,13 +410,13 @@ Public Class FrmReports
                                 ' sent instead.
                                 If UCase(GetFileExtension(savefile)) = "CSV" Then
                                     If BRATELIOZipFile(savefile, savefile & ".Zip") Then
-                                        Call BRATELIOSendMail(mailTo, mailSubject, mailBodie, "", savefile & ".Zip", "")
+                                        Call BRATELIOSendMail(mailTo, mailSubject, mailBody, "", savefile & ".Zip", "")
                                         Call MyKill(savefile & ".Zip")
                                     Else
-                                        Call BRATELIOSendMail(mailTo, mailSubject, mailBodie, "", savefile, "")
+                                        Call BRATELIOSendMail(mailTo, mailSubject, mailBody, "", savefile, "")
                                     End If
                                 Else
-                                    Call BRATELIOSendMail(mailTo, mailSubject, mailBodie, "", savefile, "")
+                                    Call BRATELIOSendMail(mailTo, mailSubject, mailBody, "", savefile, "")
                                 End If
 
                                 If G_StartedByScheduler Then
@@ -435,7 +435,7 @@ Public Class FrmReports
 
             ' Interactive or single runs keep the window. Scheduler loop runs only close resources
             ' and report completion.
-            If exolBusy = False Or G_StartedByScheduler = False Then
+            If loopRun = False Or G_StartedByScheduler = False Then
                 Call LoadWindowPositionAndSize(Me)
             Else
                 m_ReportEngine.CloseConnection()
