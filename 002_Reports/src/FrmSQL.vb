@@ -112,7 +112,7 @@ Public Class FrmSQL
         Dim err = ""
 
         ' The check runs on the translated SQL, while Report receives the text as typed.
-        If m_ReportEngine.CheckSQLValidty(m_ReportEngine.TranslateSQL(Me.tbSQL.Text), err) = False Then
+        If m_ReportEngine.CheckSQLValidity(m_ReportEngine.TranslateSQL(Me.tbSQL.Text), err) = False Then
             CyveDex.BRATELIODialogs.ErrMsgBox(err, Nothing, True)
             Exit Sub
         End If

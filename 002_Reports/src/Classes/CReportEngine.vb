@@ -27,7 +27,7 @@ Public MustInherit Class CReportEngine
 
     Public m_ReportParameter As ReportParameter = New ReportParameter
 
-    Public rThread2 As Threading.Thread
+    Public waitFormThread As Threading.Thread
 
     Public Property ViewItemsSort As Boolean = False                       'Jede Abfrage wird sortiert - berücksichtigt die Spaltenpositionen
     Public Property SaveFilterSelectionPerReport As Boolean = False        'Jederzeit: Durch speichern der Filter gehören sie nun zum Report. Der Report liest die zuletzt gemachte Auswahl. Nur wenn die Filterdatei nicht existiert, wird noch die globale gesucht.
@@ -196,7 +196,7 @@ Public MustInherit Class CReportEngine
     End Function
 
 
-    Public Overridable Function CheckSQLValidty(ByVal sql As String, ByRef errorstr As String) As Boolean
+    Public Overridable Function CheckSQLValidity(ByVal sql As String, ByRef errorstr As String) As Boolean
         Return True
     End Function
     Public Overridable Function HasIndividualColumnHeaders() As Boolean
@@ -239,18 +239,18 @@ Public MustInherit Class CReportEngine
 
         ' A background thread, so a wait form left open does not keep the program alive after
         ' its main window ended (Mono's Application.Exit ends only the calling thread's loop).
-        If rThread2 Is Nothing Then
-            rThread2 = New Thread(AddressOf Thread_Cancel) With {.IsBackground = True}
+        If waitFormThread Is Nothing Then
+            waitFormThread = New Thread(AddressOf Thread_Cancel) With {.IsBackground = True}
         End If
 
         ' A finished Thread cannot be started again. When Start fails, a fresh thread is created
         ' and started.
-        If Not rThread2.IsAlive Then
+        If Not waitFormThread.IsAlive Then
             Try
-                rThread2.Start()
+                waitFormThread.Start()
             Catch ex As Exception
-                rThread2 = New Thread(AddressOf Thread_Cancel) With {.IsBackground = True}
-                rThread2.Start()
+                waitFormThread = New Thread(AddressOf Thread_Cancel) With {.IsBackground = True}
+                waitFormThread.Start()
             End Try
         End If
 
@@ -337,7 +337,7 @@ Public MustInherit Class CReportEngine
                 Dim errorstr As String = ""
                 ' The first report with invalid SQL raises error 513 and stops the loop. Reports
                 ' opened before it stay open.
-                If Not Me.CheckSQLValidty(rrep.SSelect, errorstr) Then
+                If Not Me.CheckSQLValidity(rrep.SSelect, errorstr) Then
                     Err.Raise(513, Nothing, errorstr)
                     Exit Sub
                 End If

@@ -20,7 +20,7 @@ Namespace Classes
 
         Public Property Filters As List(Of CFilter) = Nothing
 
-        Public Property PreSElect As String = ""
+        Public Property PreSelect As String = ""
 
         Public Property PreFuncSelect As String = ""
 
@@ -65,13 +65,13 @@ Namespace Classes
 
         End Sub
 
-        Sub New(name As String, id As Integer, filters As List(Of CFilter), preSElect As String, sSelect As String, reportE As CReportEngine)
+        Sub New(name As String, id As Integer, filters As List(Of CFilter), preSelect As String, sSelect As String, reportE As CReportEngine)
 
             m_ReportEngine = reportE
             Me.Name = name
             Me.Id = id
             Me.Filters = filters
-            Me.PreSElect = preSElect
+            Me.PreSelect = preSelect
             Me.SSelect = sSelect
 
         End Sub
@@ -194,7 +194,7 @@ Namespace Classes
             End If
 
             If (cfg.GetSection("PreSelects")) Then
-                PreSElect = cfg.GetCurrentSectionText(" ")
+                PreSelect = cfg.GetCurrentSectionText(" ")
             End If
 
             If (cfg.GetSection("PreFuncSelects")) Then
