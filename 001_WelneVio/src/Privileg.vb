@@ -109,17 +109,17 @@ Public Class Privileg
                                     myEig.SetAusOE(r)
                                     myEig.SetCompStr()
                                     If Not m_Feindefinitionssatz.ContainsKey(myEig.m_CompStr) Then
-                                        AddEigenschaft2(myEig)
+                                        AddEigenschaftKopie(myEig)
                                     End If
                                 End With
                                 myEig = Nothing
                             Next
                             oeTab = New DataTable
                         Else
-                            AddEigenschaft2(e)
+                            AddEigenschaftKopie(e)
                         End If
                     Else
-                        AddEigenschaft2(e)
+                        AddEigenschaftKopie(e)
                     End If
                     e = Nothing
                 End If
@@ -229,7 +229,7 @@ Public Class Privileg
     ''' Stores a new Eigenschaft filled by Copy, keyed by its m_CompStr. If the key is already
     ''' present, the existing entry is kept.
     ''' </summary>
-    Public Sub AddEigenschaft2(ByVal e As Eigenschaft)
+    Public Sub AddEigenschaftKopie(ByVal e As Eigenschaft)
         Dim myEig As New Eigenschaft
         myEig.Copy(e)
         If Not m_Eigenschaften.ContainsKey(myEig.m_CompStr) Then
