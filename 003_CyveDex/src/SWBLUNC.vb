@@ -84,7 +84,7 @@ Public Module SWBLUNC
         ' just the share name.
         If Len(sMessage) = 0 Then
             '   Replace the null string character.
-            GetUNCPath = Trim(Replace(Left(sTemp, Len(sTemp)), vbNullChar, "")) & Mid(sLocalPath, 3)
+            GetUNCPath = Trim(Replace(sTemp, vbNullChar, "")) & Mid(sLocalPath, 3)
         Else
             GetUNCPath = sLocalPath
         End If
@@ -115,7 +115,7 @@ L0:
         lResult = WNetGetConnection(driveLetter, sTemp, Len(sTemp))
 
         If lResult = NO_ERROR Then
-            uncPath = Left(sTemp, Len(sTemp))
+            uncPath = sTemp
             uncPath = Replace(uncPath, vbNullChar, "")
             uncPath = Trim(uncPath)
             Return True
