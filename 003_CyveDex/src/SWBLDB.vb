@@ -126,22 +126,22 @@ Public Module SWBLDB
                         Err.Raise(513, , SWBLFMT2("ReportEngine_59", x, orgTxt, "Libs"))
                     End If
                     Dim v() As String = Regex.Split(Trim(x), dpat)
-                    Dim yy As Integer = IIf(Left(v(1).ToString, 1) = "R", Year(d) + CInt(Mid(v(1).ToString, 2)), v(1).ToString)
-                    Dim mm As Integer = IIf(Left(v(2).ToString, 1) = "R", Month(d) + CInt(Mid(v(2).ToString, 2)), v(2).ToString)
+                    Dim yy As Integer = IIf(Left(v(1), 1) = "R", Year(d) + CInt(Mid(v(1), 2)), v(1))
+                    Dim mm As Integer = IIf(Left(v(2), 1) = "R", Month(d) + CInt(Mid(v(2), 2)), v(2))
                     Dim dd As Integer
                     ' DateSerial treats day 0 as the last day of the previous month, so month 2
                     ' with L becomes DateSerial(yy, 3, 0), the 28th or 29th. Offsets that
                     ' overflow, such as month R+3 from month 11, also roll into the next year
                     ' through DateSerial.
-                    If Left(v(3).ToString, 1) = "L" Then
+                    If Left(v(3), 1) = "L" Then
                         mm += 1
                         dd = 0
                     Else
-                        dd = IIf(Left(v(3).ToString, 1) = "R", DateAndTime.Day(d) + CInt(Mid(v(3).ToString, 2)), v(3).ToString)
+                        dd = IIf(Left(v(3), 1) = "R", DateAndTime.Day(d) + CInt(Mid(v(3), 2)), v(3))
                     End If
-                    Dim hh As Integer = IIf(Left(v(4).ToString, 1) = "R", Hour(d) + CInt(Mid(v(4).ToString, 2)), v(4).ToString)
-                    Dim nn As Integer = IIf(Left(v(5).ToString, 1) = "R", Minute(d) + CInt(Mid(v(5).ToString, 2)), v(5).ToString)
-                    Dim ss As Integer = IIf(Left(v(6).ToString, 1) = "R", Second(d) + CInt(Mid(v(6).ToString, 2)), v(6).ToString)
+                    Dim hh As Integer = IIf(Left(v(4), 1) = "R", Hour(d) + CInt(Mid(v(4), 2)), v(4))
+                    Dim nn As Integer = IIf(Left(v(5), 1) = "R", Minute(d) + CInt(Mid(v(5), 2)), v(5))
+                    Dim ss As Integer = IIf(Left(v(6), 1) = "R", Second(d) + CInt(Mid(v(6), 2)), v(6))
                     Dim outdt As Date = DateSerial(yy, mm, dd).AddHours(hh).AddMinutes(nn).AddSeconds(ss)
                     If isSQL Then
                         replText = GetDBDate(outdt)
@@ -175,14 +175,14 @@ Public Module SWBLDB
                     End If
 
                     Dim v() As String = Regex.Split(Trim(x), dpat)
-                    Dim yy As Integer = IIf(Left(v(1).ToString, 1) = "R", Year(d) + CInt(Mid(v(1).ToString, 2)), v(1).ToString)
-                    Dim mm As Integer = IIf(Left(v(2).ToString, 1) = "R", Month(d) + CInt(Mid(v(2).ToString, 2)), v(2).ToString)
+                    Dim yy As Integer = IIf(Left(v(1), 1) = "R", Year(d) + CInt(Mid(v(1), 2)), v(1))
+                    Dim mm As Integer = IIf(Left(v(2), 1) = "R", Month(d) + CInt(Mid(v(2), 2)), v(2))
                     Dim dd As Integer
-                    If Left(v(3).ToString, 1) = "L" Then
+                    If Left(v(3), 1) = "L" Then
                         mm += 1
                         dd = 0
                     Else
-                        dd = IIf(Left(v(3).ToString, 1) = "R", DateAndTime.Day(d) + CInt(Mid(v(3).ToString, 2)), v(3).ToString)
+                        dd = IIf(Left(v(3), 1) = "R", DateAndTime.Day(d) + CInt(Mid(v(3), 2)), v(3))
                     End If
                     Dim outdt As Date = DateSerial(yy, mm, dd)
                     If isSQL Then
